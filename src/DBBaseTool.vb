@@ -565,4 +565,37 @@ Public Class DBBaseTool
         Return vResultText
     End Function
 
+    ''' <summary>
+    ''' The provider parameters (SqlParameter, MySqlParameter, SQLiteParameter, OdbcParameter,
+    ''' OleDbParameter) that a caller fills with Add and hands to the tools.
+    ''' </summary>
+    Public Class ParameterCollection
+        Inherits System.Collections.ArrayList
+        Implements IDataParameterCollection
+
+        Default Public Overloads Property Item(ByVal parameterName As String) As Object Implements IDataParameterCollection.Item
+            Get
+                Return Me(IndexOf(parameterName))
+            End Get
+            Set(ByVal value As Object)
+                Me(IndexOf(parameterName)) = value
+            End Set
+        End Property
+
+        Public Overloads Function Contains(ByVal parameterName As String) As Boolean Implements IDataParameterCollection.Contains
+            Return IndexOf(parameterName) >= 0
+        End Function
+
+        Public Overloads Function IndexOf(ByVal parameterName As String) As Integer Implements IDataParameterCollection.IndexOf
+            For i As Integer = 0 To Count - 1
+                If CType(Me(i), IDataParameter).ParameterName = parameterName Then Return i
+            Next
+            Return -1
+        End Function
+
+        Public Overloads Sub RemoveAt(ByVal parameterName As String) Implements IDataParameterCollection.RemoveAt
+            RemoveAt(IndexOf(parameterName))
+        End Sub
+    End Class
+
 End Class
