@@ -27,8 +27,8 @@ Public Class DBSQLiteTool
             ' Because parCn is ByRef, the caller's variable is set to Nothing. An exception while
             ' releasing the connection returns False instead of propagating.
             If Not parCn Is Nothing Then
-                parCn.Dispose()
                 parCn.Close()
+                parCn.Dispose()
                 parCn = Nothing
             End If
         Catch ex As Exception
@@ -1054,7 +1054,7 @@ Public Class DBSQLiteTool
         ElseIf p1 = LCase("DateTime") Then
             Return DbType.DateTime
         ElseIf p1 = LCase("DateTime2") Then
-            Return 33
+            Return DbType.DateTime2
         ElseIf p1 = LCase("DateTimeOffset") Then
             Return DbType.DateTimeOffset
         ElseIf p1 = LCase("Double") Then
@@ -1068,15 +1068,15 @@ Public Class DBSQLiteTool
         ElseIf p1 = LCase("Money") Then
             Return DbType.Currency
         ElseIf p1 = LCase("NChar") Then
-            Return DbType.Int16
+            Return DbType.StringFixedLength
         ElseIf p1 = LCase("NText") Then
-            Return DbType.Int32
+            Return DbType.String
         ElseIf p1 = LCase("NVarChar") Then
-            Return DbType.Int64
+            Return DbType.String
         ElseIf p1 = LCase("Double") Then
             Return DbType.Double
         ElseIf p1 = LCase("SmallInt") Then
-            Return DbType.String
+            Return DbType.Int16
         Else
             Return DbType.AnsiString
         End If
@@ -1203,6 +1203,10 @@ Public Class DBSQLiteTool
             ' return rows 41 to 60 in the table "result". The adapter still reads the skipped rows
             ' from the query.
             adapter.Fill(result, (pageIndex - 1) * pageSize, pageSize, "result")
+
+            ' countText runs with the same parameters and gives the total for the pager.
+            command.CommandText = countText
+            recordCount = CInt(command.ExecuteScalar())
 
         End Using
 
