@@ -573,8 +573,9 @@ Public Class DBODBCTool
     Overloads Public Shared Function CreateODBCCommand(ByVal parSqlTxt As String, ByVal parCommandType As CommandType, Optional ByRef parCm As OdbcCommand = Nothing, Optional ByRef parCn As OdbcConnection = Nothing, Optional ByRef parTrans As OdbcTransaction = Nothing) As OdbcCommand
         Dim tmpCm As New OdbcCommand
         tmpCm.CommandType = parCommandType
-        tmpCm.Transaction = parTrans
+        ' The connection goes on first: under Mono, setting it clears the command's transaction.
         tmpCm.Connection = parCn
+        tmpCm.Transaction = parTrans
         tmpCm.CommandTimeout = DBBaseTool.GetCommandTimeOut()
         ' Only Text commands get the prefix, because for a stored procedure the command text is
         ' just the procedure name. With the prefix, a run-time error in any statement aborts the
@@ -599,8 +600,9 @@ Public Class DBODBCTool
             Next
         End If
         tmpCm.CommandType = parCommandType
-        tmpCm.Transaction = parTrans
+        ' The connection goes on first: under Mono, setting it clears the command's transaction.
         tmpCm.Connection = parCn
+        tmpCm.Transaction = parTrans
         tmpCm.CommandTimeout = DBBaseTool.GetCommandTimeOut()
         If DBBaseTool.GetXACTABORT() AndAlso tmpCm.CommandType = CommandType.Text Then
             tmpCm.CommandText = strXactAbortTxt & parSqlTxt
@@ -623,8 +625,9 @@ Public Class DBODBCTool
             Next
         End If
         tmpCm.CommandType = parCommandType
-        tmpCm.Transaction = parTrans
+        ' The connection goes on first: under Mono, setting it clears the command's transaction.
         tmpCm.Connection = parCn
+        tmpCm.Transaction = parTrans
         tmpCm.CommandTimeout = DBBaseTool.GetCommandTimeOut()
         If DBBaseTool.GetXACTABORT() AndAlso tmpCm.CommandType = CommandType.Text Then
             tmpCm.CommandText = strXactAbortTxt & parSqlTxt
@@ -1010,27 +1013,31 @@ Public Class DBODBCTool
         ' InvalidCastException.
         For Each objParam As OdbcParameter In parObjParams
             ' Only names that begin with "@parOld" go into the WHERE list; every other parameter
-            ' becomes a SET item. Example: @parName and @parOldID give "Name=@parName" in SET and
-            ' "ID=@parOldID" in WHERE.
+            ' becomes a SET item. Example: @parName and @parOldID give "Name=?" in SET and "ID=?"
+            ' in WHERE.
             If objParam.ParameterName.IndexOf("@parOld") = 0 Then
                 If strAllFieldWhereSetList <> "" Then
                     strAllFieldWhereSetList = strAllFieldWhereSetList & " And "
                 End If
                 '需跳脫所有Where部分，Where內應使用優化後之參數值
-                strAllFieldWhereSetList = strAllFieldWhereSetList & objParam.ParameterName.Replace("@parOld", "") & "=" & objParam.ParameterName
+                strAllFieldWhereSetList = strAllFieldWhereSetList & objParam.ParameterName.Replace("@parOld", "") & "=?"
             Else
                 If strAllFieldSetList <> "" Then
                     strAllFieldSetList = strAllFieldSetList & ", "
                 End If
-                strAllFieldSetList = strAllFieldSetList & objParam.ParameterName.Replace("@par", "") & "=" & objParam.ParameterName
+                strAllFieldSetList = strAllFieldSetList & objParam.ParameterName.Replace("@par", "") & "=?"
             End If
 
             With parCm
                 ' Each parameter object is added to parCm. An OdbcParameter can belong to only one
                 ' parameter collection, so the same objects cannot be added to another command
-                ' while they are still in this one.
-                .Parameters.Add(objParam)
+                ' while they are still in this one. ODBC binds ? markers by position, so the SET
+                ' values go on here and the @parOld keys after them.
+                If objParam.ParameterName.IndexOf("@parOld") <> 0 Then .Parameters.Add(objParam)
             End With
+        Next
+        For Each objParam As OdbcParameter In parObjParams
+            If objParam.ParameterName.IndexOf("@parOld") = 0 Then parCm.Parameters.Add(objParam)
         Next
         '並未指定條件參數
         If strAllFieldWhereSetList = "" Then
@@ -1090,14 +1097,14 @@ Public Class DBODBCTool
                 strAllFieldList = strAllFieldList & ", "
             End If
             ' The column name is the parameter name with every "@par" removed. Example: @parID and
-            ' @parName give "( ID, Name )" and "Values ( @parID, @parName )". There is no
+            ' @parName give "( ID, Name )" and "Values ( ?, ? )". There is no
             ' "@parOld" handling here, so @parOldX would become column "OldX".
             strAllFieldList = strAllFieldList & objParam.ParameterName.Replace("@par", "")
 
             If strAllParamList <> "" Then
                 strAllParamList = strAllParamList & ", "
             End If
-            strAllParamList = strAllParamList & objParam.ParameterName
+            strAllParamList = strAllParamList & "?"
 
             With parCm
                 .Parameters.Add(objParam)
@@ -1148,16 +1155,17 @@ Public Class DBODBCTool
                     strAllFieldWhereSetList = strAllFieldWhereSetList & " And "
                 End If
                 '需跳脫所有Where部分，Where內應使用優化後之參數值
-                strAllFieldWhereSetList = strAllFieldWhereSetList & objParam.ParameterName.Replace("@parOld", "") & "=" & objParam.ParameterName
+                strAllFieldWhereSetList = strAllFieldWhereSetList & objParam.ParameterName.Replace("@parOld", "") & "=?"
             Else
                 If strAllFieldSetList <> "" Then
                     strAllFieldSetList = strAllFieldSetList & ", "
                 End If
-                strAllFieldSetList = strAllFieldSetList & objParam.ParameterName.Replace("@par", "") & "=" & objParam.ParameterName
+                strAllFieldSetList = strAllFieldSetList & objParam.ParameterName.Replace("@par", "") & "=?"
             End If
 
+            ' Only the @parOld keys stand in the text as ? markers, so only they are bound.
             With parCm
-                .Parameters.Add(objParam)
+                If objParam.ParameterName.IndexOf("@parOld") = 0 Then .Parameters.Add(objParam)
             End With
         Next
 
