@@ -821,7 +821,7 @@ Public Class DBComTools
         ' The returned flag is the only sign that this call owns the transaction and connection.
         ' It drives the commit, rollback and cleanup below, so a command or transaction supplied
         ' by the caller is never committed or closed here.
-        Dim vIsNewCn As Boolean = DBSQLTool.CheckConnection(parCn, parTrans, parCm)
+        Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
         Dim vColumnValue As String = ""
@@ -874,7 +874,7 @@ Public Class DBComTools
         End With
 
         Try
-            DBSQLTool.GetDBVal(parCm)
+            GetDBVal(parCm)
             ' Commit only a transaction this call began. A transaction from the caller stays open
             ' for the caller to finish.
             If vIsNewCn Then
@@ -909,7 +909,7 @@ Public Class DBComTools
     ''' <returns>'Y'=成功</returns>
     Public Shared Function InsertData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As DbCommand = Nothing, Optional ByRef parCn As DbConnection = Nothing, Optional ByRef parTrans As DbTransaction = Nothing) As String
 
-        Dim vIsNewCn As Boolean = DBSQLTool.CheckConnection(parCn, parTrans, parCm)
+        Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
         Dim vColumnValue As String = ""
@@ -942,7 +942,7 @@ Public Class DBComTools
         End With
 
         Try
-            DBSQLTool.GetDBVal(parCm)
+            GetDBVal(parCm)
 
             If vIsNewCn Then
                 parTrans.Commit()
@@ -968,7 +968,7 @@ Public Class DBComTools
     Public Shared Function DeleteData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As DbCommand = Nothing, Optional ByRef parCn As DbConnection = Nothing, Optional ByRef parTrans As DbTransaction = Nothing) As String
 
 
-        Dim vIsNewCn As Boolean = DBSQLTool.CheckConnection(parCn, parTrans, parCm)
+        Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
         Dim vWhereInfo As String = ""
@@ -1007,7 +1007,7 @@ Public Class DBComTools
         End With
 
         Try
-            DBSQLTool.GetDBVal(parCm)
+            GetDBVal(parCm)
             If vIsNewCn Then
                 parTrans.Commit()
             End If

@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports System.Reflection
 
 ' Tests run one at a time: they change the test program's settings.
