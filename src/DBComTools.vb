@@ -211,7 +211,8 @@ Public Class DBComTools
                 If Params IsNot Nothing Then
                     vSqlDbType = ConfigurationManager.AppSettings("DBType") & ""
                     Select Case LCase(vSqlDbType)
-                        Case LCase("MSSql")
+                        ' A missing DBType and ADO give a SqlConnection too (NewCn).
+                        Case LCase("MSSql"), LCase("ADO"), ""
                             ' SqlClient rejects a parameter that already belongs to another
                             ' command's collection, so the same parameter objects cannot be
                             ' attached to two live commands.

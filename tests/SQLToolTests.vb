@@ -51,7 +51,7 @@ Public Class SQLToolTests
         Assert.Equal(GetType(Integer), dt.Columns("ID").DataType)
         Assert.Equal("Bob", DBSQLTool.GetDBRow("Select Name From People Where ID = @parID", Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")))("Name"))
         Assert.Null(DBSQLTool.GetDBRow("Select Name From People Where ID = 3"))
-        Assert.Equal(2L, DBSQLTool.GetDBVal("Select Count(*) From People"))
+        Assert.Equal(2, DBSQLTool.GetDBVal("Select Count(*) From People"))
         Assert.Equal(2, DBSQLTool.GetDBExecNonQuery("Update People Set Age = @parAge", Params(DBSQLTool.GetSqlParameter("Age", 30, "Int"))))
     End Sub
 
@@ -61,12 +61,12 @@ Public Class SQLToolTests
         cn.Open()
         Dim trans As SqlTransaction = cn.BeginTransaction()
         Assert.Equal(1, DBSQLTool.GetDBExec("Insert Into People (ID, Name) Values (@parID, @parName)", Person(1, "Ann"), cn, trans))
-        Assert.Equal(1L, DBSQLTool.GetDBVal("Select Count(*) From People", Nothing, cn, trans))
+        Assert.Equal(1, DBSQLTool.GetDBVal("Select Count(*) From People", Nothing, cn, trans))
         Assert.Single(DBSQLTool.GetDBTable("Select * From People", CommandType.Text, Nothing, cn, trans).Rows)
         Assert.Equal("Ann", DBSQLTool.GetDBRow("Select Name From People", Nothing, cn, trans)("Name"))
         trans.Rollback()
         Assert.Equal(ConnectionState.Open, cn.State)
-        Assert.Equal(0L, DBSQLTool.GetDBVal("Select Count(*) From People", cn))
+        Assert.Equal(0, DBSQLTool.GetDBVal("Select Count(*) From People", cn))
         DBSQLTool.CloseCn(cn)
     End Sub
 
@@ -181,7 +181,7 @@ Public Class SQLToolTests
         Assert.Equal(ConnectionState.Closed, cn2.State)
         Assert.False(DBSQLTool.CheckConnection(cn2, cm3))
         cm3.CommandText = "Select Count(*) From People"
-        Assert.Equal(2L, cm3.ExecuteScalar())
+        Assert.Equal(2, cm3.ExecuteScalar())
         DBSQLTool.CloseCn(cn2, cm3)
         DBSQLTool.CloseCn(cn, cm)
     End Sub

@@ -44,50 +44,72 @@ Friend Class TdsReader
 
     ''' <summary>A value with its TYPE_INFO, as SqlClient writes RPC parameters; NULL is DBNull.</summary>
     Public Function TypedValue() As Object
+        Return Value(TypeInfo())
+    End Function
+
+    ''' <summary>TYPE_INFO: the type, then its length, precision and scale, or collation.</summary>
+    Public Function TypeInfo() As Integer()
         Dim type As Byte = [Byte]()
         Select Case type
             Case &H26, &H68, &H6D, &H6E, &H6F, &H24 ' INTN, BITN, FLTN, MONEYN, DATETIMN, GUID
-                [Byte]()
+                Return {type, [Byte]()}
+            Case &H6A, &H6C ' DECIMALN, NUMERICN
+                [Byte]() : [Byte]()
+                Return {type, 17, [Byte]()}
+            Case &H28 ' DATEN
+                Return {type}
+            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD ' (N)VARCHAR, (N)CHAR, VARBINARY, BINARY
+                Dim maxLength As Integer = UInt16()
+                If type <> &HA5 AndAlso type <> &HAD Then Take(5)
+                Return {type, maxLength}
+            Case &H23, &H63, &H22 ' TEXT, NTEXT, IMAGE
+                Int32()
+                If type <> &H22 Then Take(5)
+                Return {type}
+            Case &H30, &H34, &H38, &H7F, &H32, &H3B, &H3E ' fixed-length INT1, INT2, INT4, INT8, BIT, FLT4, FLT8
+                Return {type}
+        End Select
+        Throw New NotSupportedException("TDS type " & type & " is not served by the stand-in.")
+    End Function
+
+    ''' <summary>One value of the type that TypeInfo read.</summary>
+    Public Function Value(info As Integer()) As Object
+        Dim type As Byte = CByte(info(0))
+        Select Case type
+            Case &H26, &H68, &H6D, &H6E, &H6F, &H24
                 Dim length As Integer = [Byte]()
                 If length = 0 Then Return DBNull.Value
                 Return FixedValue(type, Take(length))
-            Case &H6A, &H6C ' DECIMALN, NUMERICN
-                [Byte]() : [Byte]()
-                Dim scale As Byte = [Byte]()
+            Case &H6A, &H6C
                 Dim length As Integer = [Byte]()
                 If length = 0 Then Return DBNull.Value
                 Dim positive As Boolean = [Byte]() = 1
                 Dim magnitude As Byte() = Take(length - 1)
                 Dim parts(3) As Integer
                 Buffer.BlockCopy(magnitude, 0, parts, 0, Math.Min(12, magnitude.Length))
-                Return New Decimal(parts(0), parts(1), parts(2), Not positive, scale)
-            Case &H28 ' DATEN
+                Return New Decimal(parts(0), parts(1), parts(2), Not positive, CByte(info(2)))
+            Case &H28
                 Dim length As Integer = [Byte]()
                 If length = 0 Then Return DBNull.Value
                 Dim days As Byte() = Take(3)
                 Return Date.MinValue.AddDays(days(0) + 256 * days(1) + 65536 * days(2))
-            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD ' (N)VARCHAR, (N)CHAR, VARBINARY, BINARY
-                Dim maxLength As Integer = UInt16()
-                If type <> &HA5 AndAlso type <> &HAD Then Take(5)
+            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD
                 Dim data As Byte()
-                If maxLength = &HFFFF Then
+                If info(1) = &HFFFF Then
                     data = PartlyLengthPrefixed()
                 Else
                     Dim length As Integer = UInt16()
                     data = If(length = &HFFFF, Nothing, Take(length))
                 End If
                 Return Decode(type, data)
-            Case &H23, &H63, &H22 ' TEXT, NTEXT, IMAGE
-                Int32()
-                If type <> &H22 Then Take(5)
+            Case &H23, &H63, &H22
                 Dim length As Integer = Int32()
                 Return Decode(type, If(length = -1, Nothing, Take(length)))
-            Case &H30, &H34, &H38, &H7F, &H32, &H3B, &H3E ' fixed-length INT1, INT2, INT4, INT8, BIT, FLT4, FLT8
+            Case Else
                 Dim sizes As New Dictionary(Of Byte, Integer) From {{&H30, 1}, {&H34, 2}, {&H38, 4}, {&H7F, 8}, {&H32, 1}, {&H3B, 4}, {&H3E, 8}}
                 Dim kind As Byte = If(type = &H32, CByte(&H68), If(type = &H3B OrElse type = &H3E, CByte(&H6D), CByte(&H26)))
                 Return FixedValue(kind, Take(sizes(type)))
         End Select
-        Throw New NotSupportedException("TDS type " & type & " is not served by the stand-in.")
     End Function
 
     Private Shared Function FixedValue(type As Byte, data As Byte()) As Object

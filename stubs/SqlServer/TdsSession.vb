@@ -13,6 +13,14 @@ Friend Class TdsSession
 
     ''' <summary>SET option statements (SET XACT_ABORT ON and the like) have no SQLite meaning.</summary>
     Private Shared ReadOnly SetOption As New Regex("\bSET\s+(?:[A-Z_]+\s*,\s*)*[A-Z_]+\s+(?:ON|OFF)\b\s*;?", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly FormatOnly As New Regex("\bSET\s+FMTONLY\s+(ON|OFF)\b\s*;?", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly SelectInto As New Regex("^\s*SELECT\s+(?<columns>.*?)\s+INTO\s+(?<table>[#\w\[\]""]+)\s+FROM\s+(?<rest>.*ORDER\s+BY\s+(?<order>[^()]*?)\s*|.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+    Private Shared ReadOnly Identity As New Regex("IDENTITY\s*\(\s*\w+\s*,\s*\d+\s*,\s*\d+\s*\)", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly TempName As New Regex("(?<![\w""\[])(#{1,2}\w+)")
+    Private Shared ReadOnly TableCollations As New Regex("EXEC\s+\S*sp_tablecollations_100\s+N'(?:.*\.)?\[?([^\]']*)\]?'", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly BulkInsert As New Regex("^\s*INSERT\s+BULK\s+(\S+)", RegexOptions.IgnoreCase)
+    Private mFormatOnly As Boolean
+    Private mBulkTable As String
 
     Public Sub New(client As TcpClient, databaseFile As String)
         mClient = client
@@ -28,7 +36,10 @@ Friend Class TdsSession
                 Dim message As Byte() = ReadMessage(type, status)
                 If message Is Nothing Then Exit Do
                 ' A pooled connection handed to a new user: what it left open is undone.
-                If (status And &H8) <> 0 Then EndTransaction(False)
+                If (status And &H8) <> 0 Then
+                    EndTransaction(False)
+                    mFormatOnly = False
+                End If
                 Dim reply As Byte()
                 Try
                     reply = Answer(type, message)
@@ -53,6 +64,7 @@ Friend Class TdsSession
             Case 1 : Return Batch(message)
             Case 3 : Return Rpc(message)
             Case 14 : Return TransactionRequest(message)
+            Case 7 : Return BulkLoad(message)
             Case 6
                 Dim w As New TdsWriter
                 w.Done(&HFD, TdsWriter.DoneAttention, 0, 0)
@@ -190,25 +202,43 @@ Friend Class TdsSession
 
     ''' <summary>
     ''' Runs the text on SQLite and answers with its result sets and the rows it changed; an
-    ''' error from SQLite goes back as an ERROR token.
+    ''' error from SQLite goes back as an ERROR token. Between SET FMTONLY ON and OFF only the
+    ''' columns of each result are answered, and nothing is changed.
     ''' </summary>
     Private Function Execute(sql As String, parameters As List(Of SQLiteParameter), isRpc As Boolean) As Byte()
         Dim doneToken As Byte = If(isRpc, CByte(&HFF), CByte(&HFD))
+        ' SET options inside sp_executesql last to its end, as in a nested scope.
+        Dim formatOnlyBefore As Boolean = mFormatOnly
         Dim w As New TdsWriter
         Try
-            sql = SetOption.Replace(sql, "")
             Dim affected As Integer = -1
-            If sql.Trim().Trim(";"c).Trim() <> "" Then
-                Using cm As New SQLiteCommand(sql, mDb, mTransaction)
+            Dim parts As String() = FormatOnly.Split(sql)
+            For i As Integer = 0 To parts.Length - 1
+                If i Mod 2 = 1 Then
+                    mFormatOnly = parts(i).ToUpperInvariant() = "ON"
+                    Continue For
+                End If
+                Dim statement As String = Rewrite(parts(i))
+                If statement.Trim().Trim(";"c).Trim() = "" Then Continue For
+                If BulkInsert.IsMatch(statement) Then
+                    mBulkTable = BulkInsert.Match(statement).Groups(1).Value
+                    Continue For
+                End If
+                Using cm As New SQLiteCommand(statement, mDb, mTransaction)
                     cm.Parameters.AddRange(parameters.ToArray())
-                    Using reader As SQLiteDataReader = cm.ExecuteReader()
+                    Dim collations As Match = TableCollations.Match(statement)
+                    If collations.Success Then
+                        cm.CommandText = "Select cid + 1 As colid, name, Null As tds_collation_100, Null As collation_100 From pragma_table_info(@table)"
+                        cm.Parameters.AddWithValue("@table", collations.Groups(1).Value)
+                    End If
+                    Using reader As SQLiteDataReader = cm.ExecuteReader(If(mFormatOnly, CommandBehavior.SchemaOnly, CommandBehavior.Default))
                         Do
                             If reader.FieldCount > 0 Then WriteResult(w, reader, doneToken)
                         Loop While reader.NextResult()
-                        affected = reader.RecordsAffected
+                        If reader.RecordsAffected >= 0 Then affected = Math.Max(affected, 0) + reader.RecordsAffected
                     End Using
                 End Using
-            End If
+            Next
             Dim status As Short = If(affected >= 0, TdsWriter.DoneCount, 0S)
             If isRpc Then
                 w.Done(&HFF, status Or TdsWriter.DoneMore, 0, Math.Max(affected, 0))
@@ -220,7 +250,25 @@ Friend Class TdsSession
             Return w.ToArray()
         Catch ex As SQLiteException
             Return Failure(ex.Message, If(isRpc, CByte(&HFE), CByte(&HFD)))
+        Finally
+            If isRpc Then mFormatOnly = formatOnlyBefore
         End Try
+    End Function
+
+    ''' <summary>
+    ''' What T-SQL says that SQLite reads otherwise: SET options are dropped, @@TRANCOUNT is this
+    ''' session's, SELECT … INTO becomes CREATE TABLE … AS SELECT (IDENTITY a row number in the
+    ''' same order) and # / ## temporary names are quoted.
+    ''' </summary>
+    Private Function Rewrite(sql As String) As String
+        sql = SetOption.Replace(sql, "")
+        sql = Regex.Replace(sql, "@@TRANCOUNT", If(mTransaction Is Nothing, "0", "1"), RegexOptions.IgnoreCase)
+        Dim into As Match = SelectInto.Match(sql)
+        If into.Success Then
+            Dim columns As String = Identity.Replace(into.Groups("columns").Value, "Row_Number() Over (Order By " & into.Groups("order").Value & ")")
+            sql = "Create Table " & into.Groups("table").Value & " As Select " & columns & " From " & into.Groups("rest").Value
+        End If
+        Return TempName.Replace(sql, """$1""")
     End Function
 
     Private Shared Sub WriteResult(w As TdsWriter, reader As SQLiteDataReader, doneToken As Byte)
@@ -238,7 +286,8 @@ Friend Class TdsSession
         End While
         Dim columns As New List(Of ResultColumn)
         For i As Integer = 0 To reader.FieldCount - 1
-            columns.Add(ColumnOf(reader.GetName(i), reader.GetDataTypeName(i), rows.Select(Function(r) r(i)).FirstOrDefault(Function(v) Not IsDBNull(v))))
+            Dim column As Integer = i
+            columns.Add(ColumnOf(reader.GetName(i), reader.GetDataTypeName(i), rows.Select(Function(r) r(column)).Where(Function(v) Not IsDBNull(v)).ToList()))
         Next
         w.ColumnMetadata(columns)
         For Each values As Object() In rows
@@ -247,13 +296,17 @@ Friend Class TdsSession
         w.Done(doneToken, TdsWriter.DoneMore Or TdsWriter.DoneCount, TdsWriter.SelectCommand, rows.Count)
     End Sub
 
-    ''' <summary>The column's type from its declared SQLite type, else from its first value.</summary>
-    Private Shared Function ColumnOf(name As String, declared As String, sample As Object) As ResultColumn
+    ''' <summary>
+    ''' The column's type from its declared SQLite type, else from its values: whole numbers are
+    ''' int while they all fit, as an expression such as COUNT(*) is on SQL Server.
+    ''' </summary>
+    Private Shared Function ColumnOf(name As String, declared As String, values As List(Of Object)) As ResultColumn
         Dim column As New ResultColumn With {.Name = name, .Kind = ColumnKind.NVarChar}
         Dim t As String = (declared & "").ToLowerInvariant()
+        Dim sample As Object = values.FirstOrDefault()
         If t = "" Then
             If TypeOf sample Is Long OrElse TypeOf sample Is Integer OrElse TypeOf sample Is Short OrElse TypeOf sample Is Byte Then
-                column.Kind = ColumnKind.BigInt
+                column.Kind = If(values.All(Function(v) Math.Abs(Convert.ToDecimal(v)) <= Integer.MaxValue), ColumnKind.Int, ColumnKind.BigInt)
             ElseIf TypeOf sample Is Double OrElse TypeOf sample Is Single Then
                 column.Kind = ColumnKind.Float
             ElseIf TypeOf sample Is Decimal Then
@@ -293,6 +346,51 @@ Friend Class TdsSession
             column.Kind = ColumnKind.VarBinary
         End If
         Return column
+    End Function
+
+    ''' <summary>
+    ''' SqlBulkCopy's rows for the table of the INSERT BULK before it: COLMETADATA in the types
+    ''' the stand-in gave for the table's columns, then a ROW token a row, all inserted or none.
+    ''' </summary>
+    Private Function BulkLoad(message As Byte()) As Byte()
+        Dim r As New TdsReader(message, 0)
+        Dim names As New List(Of String)
+        Dim types As New List(Of Integer())
+        Dim count As Integer = 0
+        Dim own As SQLiteTransaction = If(mTransaction Is Nothing, mDb.BeginTransaction(), Nothing)
+        Try
+            While Not r.AtEnd
+                Select Case r.Byte()
+                    Case &H81
+                        Dim columns As Integer = r.UInt16()
+                        If columns = &HFFFF Then Continue While
+                        For i As Integer = 1 To columns
+                            r.Int32()
+                            r.UInt16()
+                            types.Add(r.TypeInfo())
+                            names.Add(r.Unicode(r.Byte()))
+                        Next
+                    Case &HD1
+                        Using cm As New SQLiteCommand("Insert Into " & mBulkTable & " (""" & String.Join(""", """, names) & """) Values (" &
+                                                      String.Join(", ", names.Select(Function(n, i) "@p" & i)) & ")", mDb)
+                            For i As Integer = 0 To names.Count - 1
+                                cm.Parameters.AddWithValue("@p" & i, r.Value(types(i)))
+                            Next
+                            cm.ExecuteNonQuery()
+                        End Using
+                        count += 1
+                    Case Else
+                        Exit While
+                End Select
+            End While
+            If own IsNot Nothing Then own.Commit()
+        Catch ex As SQLiteException
+            If own IsNot Nothing Then own.Rollback()
+            Return Failure(ex.Message)
+        End Try
+        Dim w As New TdsWriter
+        w.Done(&HFD, TdsWriter.DoneCount, 0, count)
+        Return w.ToArray()
     End Function
 
     ''' <summary>Begin, commit and rollback of the client's transaction, run on SQLite.</summary>
