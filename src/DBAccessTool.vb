@@ -2,8 +2,25 @@ Imports System.Data.OleDb
 Imports MyDBTools.DBBaseTool
 
 Public Class DBAccessTool
+    ''' <summary>
+    ''' On the database of NewCn(), renames each user table whose name holds sTextToRemove to that
+    ''' name without the text. Jet SQL has no RENAME, so the table is copied and the old one dropped.
+    ''' </summary>
     Public Shared Sub RenameTables(ByVal sTextToRemove As String)
-
+        Dim cn As OleDbConnection = NewCn()
+        cn.Open()
+        Try
+            Dim tables As DataTable = cn.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
+            For Each table As DataRow In tables.Rows
+                Dim oldName As String = CStr(table("TABLE_NAME"))
+                If oldName.Contains(sTextToRemove) Then
+                    GetDbVal("SELECT * INTO [" & oldName.Replace(sTextToRemove, "") & "] FROM [" & oldName & "]", Nothing, cn)
+                    GetDbVal("DROP TABLE [" & oldName & "]", Nothing, cn)
+                End If
+            Next
+        Finally
+            CloseCn(cn)
+        End Try
     End Sub
     ''' <summary>
     ''' Lookup order: the named connection string, then the named app setting, then the

@@ -357,22 +357,20 @@ Public Class DBOLETool
     End Function
 
     ''' <summary>
-    ''' Returns True only when the command was created here. When parOleCm is Nothing, parOleCn must
-    ''' already be set, because the command is created from it before the Nothing check below.
+    ''' Returns True only when the command was created here. A missing connection is taken from the
+    ''' given command, or else made from configuration, and opened; a given command is kept.
     ''' </summary>
     Public Shared Function CheckConnection(ByRef parOleCm As OleDb.OleDbCommand, ByRef parOleCn As OleDb.OleDbConnection) As Boolean
         Dim mustClose As Boolean = False
+        If parOleCn Is Nothing AndAlso parOleCm IsNot Nothing Then parOleCn = parOleCm.Connection
+        If parOleCn Is Nothing Then parOleCn = NewCn(Nothing)
+        If parOleCn.State = ConnectionState.Closed Then parOleCn.Open()
+
         If parOleCm Is Nothing Then
             parOleCm = parOleCn.CreateCommand
             parOleCm.CommandType = CommandType.Text
             mustClose = True
-        Else
-            parOleCm = New OleDb.OleDbCommand
-            parOleCn = parOleCm.Connection
         End If
-
-        If parOleCn Is Nothing Then parOleCn = NewCn(Nothing)
-        If parOleCn.State = ConnectionState.Closed Then parOleCn.Open()
 
         parOleCm.Connection = parOleCn
         Return mustClose
@@ -662,7 +660,7 @@ Public Class DBOLETool
     Public Shared Function GetOleParameter(ByVal parParamName As String, ByVal parParamVal As Object, ByVal parParamDataType As DbType) As OleDb.OleDbParameter
         Dim tmpParam As OleDb.OleDbParameter = New OleDb.OleDbParameter
         With tmpParam
-            .OleDbType = parParamDataType
+            .DbType = parParamDataType
             If parParamName.IndexOf("@") <> 0 Then parParamName = "@par" + parParamName
             .ParameterName = parParamName
             .Value = GetOleParamVal(CObj(CObj(parParamVal)), .DbType)
