@@ -8,12 +8,6 @@ Public Class MySQLToolTests
         DBMySQLTool.GetDBExec("Create Table People (ID int primary key, Name varchar(20)) Engine=InnoDB")
     End Sub
 
-    Friend Shared Function Params(ParamArray ps As MySqlParameter()) As DBBaseTool.ParameterCollection
-        Dim result As New DBBaseTool.ParameterCollection
-        result.AddRange(ps)
-        Return result
-    End Function
-
     Friend Shared Function Person(id As Integer, name As String) As DBBaseTool.ParameterCollection
         Return Params(New MySqlParameter("@parID", id), New MySqlParameter("@parName", name))
     End Function
@@ -88,11 +82,11 @@ Public Class ComToolsMySqlTests
         Assert.Equal(1, DBComTools.GetDBExec("Insert Into People (ID, Name) Values (@parID, @parName)", MySQLToolTests.Person(1, "Ann")))
         DBComTools.GetDBExec("Insert Into People (ID, Name) Values (2, 'Bob')", Nothing, cn)
         Assert.Equal(ConnectionState.Open, cn.State)
-        Dim dt As DataTable = DBComTools.GetDBTable("Select Name From People Where ID >= @parID Order By ID", MySQLToolTests.Params(New MySqlParameter("@parID", 1)))
+        Dim dt As DataTable = DBComTools.GetDBTable("Select Name From People Where ID >= @parID Order By ID", Params(New MySqlParameter("@parID", 1)))
         Assert.Equal({"Ann", "Bob"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))).ToArray())
-        Assert.Equal("Bob", DBComTools.GetDBRow("Select Name From People Where ID = @parID", MySQLToolTests.Params(New MySqlParameter("@parID", 2)))("Name"))
+        Assert.Equal("Bob", DBComTools.GetDBRow("Select Name From People Where ID = @parID", Params(New MySqlParameter("@parID", 2)))("Name"))
         Assert.Equal(2L, DBComTools.GetDBVal("Select Count(*) From People", Nothing, cn))
-        Dim cm As DbCommand = DBComTools.CreateSqlCommand("Select Name From People Where ID = @parID", MySQLToolTests.Params(New MySqlParameter("@parID", 1)), Nothing, cn)
+        Dim cm As DbCommand = DBComTools.CreateSqlCommand("Select Name From People Where ID = @parID", Params(New MySqlParameter("@parID", 1)), Nothing, cn)
         Assert.Equal("Ann", DBComTools.GetDBRow(cm)("Name"))
         cm = DBComTools.CreateSqlCommand("Update People Set Name = 'Anna' Where ID = @parID", {New MySqlParameter("@parID", 1)}, Nothing, cn)
         Assert.Equal(1, DBComTools.GetDBExecNonQuery(cm))
@@ -104,10 +98,10 @@ Public Class ComToolsMySqlTests
     <Fact>
     Public Sub InsertUpdateDeleteInTheirOwnTransaction()
         Assert.Equal("Y", DBComTools.InsertData("People", MySQLToolTests.Person(1, "Ann")))
-        Assert.Equal("Y", DBComTools.UpdateData("People", MySQLToolTests.Params(New MySqlParameter("@parName", "Anna"), New MySqlParameter("@parOldID", 1))))
+        Assert.Equal("Y", DBComTools.UpdateData("People", Params(New MySqlParameter("@parName", "Anna"), New MySqlParameter("@parOldID", 1))))
         Assert.Equal("Anna", DBComTools.GetDBVal("Select Name From People Where ID = 1"))
         Assert.Throws(Of MySqlException)(Function() DBComTools.InsertData("People", MySQLToolTests.Person(1, "Again")))
-        Assert.Equal("Y", DBComTools.DeleteData("People", MySQLToolTests.Params(New MySqlParameter("@parOldID", 1))))
+        Assert.Equal("Y", DBComTools.DeleteData("People", Params(New MySqlParameter("@parOldID", 1))))
         Assert.Equal(0L, DBComTools.GetDBVal("Select Count(*) From People"))
     End Sub
 
@@ -119,14 +113,14 @@ Public Class ComToolsMySqlTests
         Dim cm2 As DbCommand = Nothing
         DBComTools.InsertData("People", MySQLToolTests.Person(2, "Bob"), cm2, cn, trans)
         cm2 = Nothing
-        DBComTools.UpdateData("People", MySQLToolTests.Params(New MySqlParameter("@parName", "Anna"), New MySqlParameter("@parOldID", 1)), cm2, cn, trans)
+        DBComTools.UpdateData("People", Params(New MySqlParameter("@parName", "Anna"), New MySqlParameter("@parOldID", 1)), cm2, cn, trans)
         cm2 = Nothing
-        DBComTools.DeleteData("People", MySQLToolTests.Params(New MySqlParameter("@parOldID", 2)), cm2, cn, trans)
+        DBComTools.DeleteData("People", Params(New MySqlParameter("@parOldID", 2)), cm2, cn, trans)
         Assert.Equal("Anna", DBComTools.GetDBVal("Select Group_Concat(Name) From People", Nothing, cn, trans))
         cm2 = Nothing
-        Assert.Throws(Of Exception)(Function() DBComTools.UpdateData("People", MySQLToolTests.Params(New MySqlParameter("@parName", "Bea")), cm2, cn, trans))
+        Assert.Throws(Of Exception)(Function() DBComTools.UpdateData("People", Params(New MySqlParameter("@parName", "Bea")), cm2, cn, trans))
         cm2 = Nothing
-        Assert.Throws(Of Exception)(Function() DBComTools.DeleteData("People", MySQLToolTests.Params(New MySqlParameter("@parID", 1)), cm2, cn, trans))
+        Assert.Throws(Of Exception)(Function() DBComTools.DeleteData("People", Params(New MySqlParameter("@parID", 1)), cm2, cn, trans))
         trans.Rollback()
         Assert.Equal("Ann", DBComTools.GetDBVal("Select Group_Concat(Name) From People", Nothing, cn))
         cn.Close()

@@ -7,12 +7,6 @@ Public Class ODBCToolTests
         DBODBCTool.GetDBExec("Create Table People (ID integer primary key, Name varchar(20), Age int)")
     End Sub
 
-    Private Shared Function Params(ParamArray ps As OdbcParameter()) As DBBaseTool.ParameterCollection
-        Dim result As New DBBaseTool.ParameterCollection
-        result.AddRange(ps)
-        Return result
-    End Function
-
     Private Shared Function Person(id As Integer, name As String) As DBBaseTool.ParameterCollection
         Return Params(DBODBCTool.GetParameter("ID", id, OdbcType.Int), DBODBCTool.GetParameter("Name", name, "VarChar"))
     End Function

@@ -8,12 +8,6 @@ Public Class SQLToolTests
         DBSQLTool.GetDBExec("Create Table People (ID int primary key, Name nvarchar(20), Age int)")
     End Sub
 
-    Friend Shared Function Params(ParamArray ps As SqlParameter()) As DBBaseTool.ParameterCollection
-        Dim result As New DBBaseTool.ParameterCollection
-        result.AddRange(ps)
-        Return result
-    End Function
-
     Friend Shared Function Person(id As Integer, name As String) As DBBaseTool.ParameterCollection
         Return Params(DBSQLTool.GetSqlParameter("ID", id, SqlDbType.Int), DBSQLTool.GetSqlParameter("Name", name, "NVarChar"))
     End Function

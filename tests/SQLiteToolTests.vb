@@ -7,12 +7,6 @@ Public Class SQLiteToolTests
         DBSQLiteTool.GetDBExec("Create Table People (ID integer primary key, Name nvarchar(20), Age int)")
     End Sub
 
-    Private Shared Function Params(ParamArray ps As SQLiteParameter()) As DBBaseTool.ParameterCollection
-        Dim result As New DBBaseTool.ParameterCollection
-        result.AddRange(ps)
-        Return result
-    End Function
-
     Private Shared Function Person(id As Integer, name As String) As DBBaseTool.ParameterCollection
         Return Params(DBSQLiteTool.GetSQLiteParameter("ID", id, DbType.Int32), DBSQLiteTool.GetSQLiteParameter("Name", name, "NVarChar"))
     End Function

@@ -55,7 +55,7 @@ Public Class SqlBulkCopyAndTempTableTests
     Public Sub TempTableFromAQueryAndDropped()
         DBSqlBulkCopy.InsertData(Rows(), "Bulk")
         Dim name As String = DBCreateTempDT.GetSqlTempDTName("Select ID, Name From Bulk Where ID >= @parID", Nothing, True, "Name Desc",
-                                                             SQLToolTests.Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")))
+                                                             Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")))
         Assert.Matches("^##MyTmpDT_\d{21}$", name)
         Assert.Equal("1,3,Cy;2,2,Bob", Contents(name))
         DBCreateTempDT.DropSqlTempTable(name)
@@ -76,7 +76,7 @@ Public Class SqlBulkCopyAndTempTableTests
     <Fact>
     Public Sub WithSchemaTakesTheTargetsColumnTypesBeforeTheRows()
         DBSqlBulkCopy.InsertData(Rows(), "Bulk")
-        Dim dt As DataTable = DBSQLTool.GetDBTableWithSchema("Select * From Bulk Where ID > @parID", SQLToolTests.Params(DBSQLTool.GetSqlParameter("ID", 1, "Int")))
+        Dim dt As DataTable = DBSQLTool.GetDBTableWithSchema("Select * From Bulk Where ID > @parID", Params(DBSQLTool.GetSqlParameter("ID", 1, "Int")))
         Assert.Equal({GetType(Integer), GetType(String), GetType(Decimal), GetType(Date), GetType(String)}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType).ToArray())
         Assert.Equal(2, dt.Rows.Count)
         Dim cn As SqlConnection = DBSQLTool.NewCn()
@@ -101,10 +101,10 @@ Public Class ComToolsSqlServerTests
         Assert.Equal(1, DBComTools.GetDBExec("Insert Into People (ID, Name) Values (@parID, @parName)", SQLToolTests.Person(1, "Ann")))
         DBComTools.GetDBExec("Insert Into People (ID, Name) Values (@parID, @parName)", SQLToolTests.Person(2, "Bob"), cn)
         Assert.Equal(ConnectionState.Open, cn.State)
-        Dim dt As DataTable = DBComTools.GetDBTable("Select Name From People Where ID >= @parID Order By ID", SQLToolTests.Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")))
+        Dim dt As DataTable = DBComTools.GetDBTable("Select Name From People Where ID >= @parID Order By ID", Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")))
         Assert.Equal({"Bob"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))).ToArray())
-        Assert.Equal("Ann", DBComTools.GetDBRow("Select Name From People Where ID = @parID", SQLToolTests.Params(DBSQLTool.GetSqlParameter("ID", 1, "Int")))("Name"))
-        Assert.Equal("Bob", DBComTools.GetDBVal("Select Name From People Where ID = @parID", SQLToolTests.Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")), cn))
+        Assert.Equal("Ann", DBComTools.GetDBRow("Select Name From People Where ID = @parID", Params(DBSQLTool.GetSqlParameter("ID", 1, "Int")))("Name"))
+        Assert.Equal("Bob", DBComTools.GetDBVal("Select Name From People Where ID = @parID", Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")), cn))
         Dim cm As DbCommand = DBComTools.CreateSqlCommand("Update People Set Name = 'Anna' Where ID = @parID", {DBSQLTool.GetSqlParameter("ID", 1, "Int")}, Nothing, cn)
         Assert.Equal(1, DBComTools.GetDBExecNonQuery(cm))
         cm = DBComTools.CreateSqlCommand("Select Name From People Order By ID", CType(Nothing, DBBaseTool.ParameterCollection), Nothing, cn)
@@ -117,7 +117,7 @@ Public Class ComToolsSqlServerTests
     <Fact>
     Public Sub InsertUpdateDeleteOwnAndCallersTransaction()
         Assert.Equal("Y", DBComTools.InsertData("People", SQLToolTests.Person(1, "Ann")))
-        Assert.Equal("Y", DBComTools.UpdateData("People", SQLToolTests.Params(DBSQLTool.GetSqlParameter("Name", "Anna", "NVarChar"), DBSQLTool.GetSqlParameter("OldID", 1, "Int"))))
+        Assert.Equal("Y", DBComTools.UpdateData("People", Params(DBSQLTool.GetSqlParameter("Name", "Anna", "NVarChar"), DBSQLTool.GetSqlParameter("OldID", 1, "Int"))))
         Assert.Throws(Of SqlException)(Function() DBComTools.InsertData("People", SQLToolTests.Person(1, "Again")))
         Assert.Equal("Anna", DBComTools.GetDBVal("Select Group_Concat(Name) From People"))
 
@@ -125,9 +125,9 @@ Public Class ComToolsSqlServerTests
         Assert.True(DBComTools.CheckConnection(cm, trans, cn, SQLToolTests.Person(2, "Bob"), "Insert Into People (ID, Name) Values (@parID, @parName)"))
         cm.ExecuteNonQuery()
         Dim cm2 As DbCommand = Nothing
-        DBComTools.DeleteData("People", SQLToolTests.Params(DBSQLTool.GetSqlParameter("OldID", 1, "Int")), cm2, cn, trans)
+        DBComTools.DeleteData("People", Params(DBSQLTool.GetSqlParameter("OldID", 1, "Int")), cm2, cn, trans)
         cm2 = Nothing
-        Assert.Throws(Of Exception)(Function() DBComTools.DeleteData("People", SQLToolTests.Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")), cm2, cn, trans))
+        Assert.Throws(Of Exception)(Function() DBComTools.DeleteData("People", Params(DBSQLTool.GetSqlParameter("ID", 2, "Int")), cm2, cn, trans))
         Assert.Equal("Bob", DBComTools.GetDBVal("Select Group_Concat(Name) From People", Nothing, cn, trans))
         trans.Rollback()
         Assert.Equal("Anna", DBComTools.GetDBVal("Select Group_Concat(Name) From People", Nothing, cn))

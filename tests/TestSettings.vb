@@ -33,6 +33,13 @@ Public Module TestSettings
         SetAppSetting("SQLTxtFile", "~/sqllog.txt")
     End Sub
 
+    ''' <summary>A caller's parameter list, as the tools take it.</summary>
+    Public Function Params(ParamArray parameters As IDataParameter()) As DBBaseTool.ParameterCollection
+        Dim result As New DBBaseTool.ParameterCollection
+        result.AddRange(parameters)
+        Return result
+    End Function
+
     Public ReadOnly Property LogPath As String
         Get
             Return IO.Path.Combine(IO.Directory.GetCurrentDirectory(), "sqllog.txt")
