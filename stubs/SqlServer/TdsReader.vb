@@ -2,6 +2,8 @@
 ' parameter values SqlClient sends in an RPC, as .NET values for SQLite.
 
 Friend Class TdsReader
+    ''' <summary>The lengths of the fixed-length types INT1, INT2, INT4, INT8, BIT, FLT4 and FLT8.</summary>
+    Private Shared ReadOnly FixedSizes As New Dictionary(Of Byte, Integer) From {{&H30, 1}, {&H34, 2}, {&H38, 4}, {&H7F, 8}, {&H32, 1}, {&H3B, 4}, {&H3E, 8}}
     Private ReadOnly mData As Byte()
     Private mPos As Integer
 
@@ -106,9 +108,8 @@ Friend Class TdsReader
                 Dim length As Integer = Int32()
                 Return Decode(type, If(length = -1, Nothing, Take(length)))
             Case Else
-                Dim sizes As New Dictionary(Of Byte, Integer) From {{&H30, 1}, {&H34, 2}, {&H38, 4}, {&H7F, 8}, {&H32, 1}, {&H3B, 4}, {&H3E, 8}}
                 Dim kind As Byte = If(type = &H32, CByte(&H68), If(type = &H3B OrElse type = &H3E, CByte(&H6D), CByte(&H26)))
-                Return FixedValue(kind, Take(sizes(type)))
+                Return FixedValue(kind, Take(FixedSizes(type)))
         End Select
     End Function
 

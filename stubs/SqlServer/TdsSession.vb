@@ -220,8 +220,9 @@ Friend Class TdsSession
                 End If
                 Dim statement As String = Rewrite(parts(i))
                 If statement.Trim().Trim(";"c).Trim() = "" Then Continue For
-                If BulkInsert.IsMatch(statement) Then
-                    mBulkTable = BulkInsert.Match(statement).Groups(1).Value
+                Dim bulk As Match = BulkInsert.Match(statement)
+                If bulk.Success Then
+                    mBulkTable = bulk.Groups(1).Value
                     Continue For
                 End If
                 Using cm As New SQLiteCommand(statement, mDb, mTransaction)
