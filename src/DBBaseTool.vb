@@ -348,7 +348,8 @@ Public Class DBBaseTool
 
     End Sub
     ''' <summary>
-    ''' Same layout for a provider-neutral command whose parameters are read as SqlParameter.
+    ''' Same layout for a provider-neutral command: a SqlParameter is typed by its SqlDbType, a
+    ''' parameter of any other provider by its DbType.
     ''' </summary>
     Public Shared Sub WriteToFile(ByVal parText As String, ByRef parCm As Common.DbCommand)
         Dim sw As StreamWriter
@@ -372,22 +373,21 @@ Public Class DBBaseTool
                     If parCm.Parameters.Count > 0 Then
                         Dim vSpLen As Integer
                         sw.Write("--參數個數：" & parCm.Parameters.Count & vbCrLf)
-                        ' Each parameter must be a SqlParameter. A parameter from another provider
-                        ' fails the loop's cast, and the exception is rethrown to the caller.
-                        For Each vParam As SqlParameter In parCm.Parameters
+                        For Each vParam As Common.DbParameter In parCm.Parameters
                             If vParam.Value Is Nothing Then
                                 Continue For
                             End If
-                            Select Case LCase(vParam.SqlDbType.ToString)
-                                Case "nvarchar", "varchar", "text", "ntext", "nchar", "char"
+                            Dim vTypeName As String = If(TypeOf vParam Is SqlParameter, CType(vParam, SqlParameter).SqlDbType.ToString, vParam.DbType.ToString)
+                            Select Case LCase(vTypeName)
+                                Case "nvarchar", "varchar", "text", "ntext", "nchar", "char", "string", "ansistring", "stringfixedlength", "ansistringfixedlength"
                                     vSpLen = Len(vParam.Value.ToString) * 2
                                     If vSpLen = 0 Then
                                         vSpLen = 1
                                     End If
-                                    sw.Write("Declare " & vParam.ParameterName & " As " & vParam.SqlDbType.ToString & "(" & vSpLen & ")" & vbCrLf)
+                                    sw.Write("Declare " & vParam.ParameterName & " As " & vTypeName & "(" & vSpLen & ")" & vbCrLf)
                                     sw.Write("Set " & vParam.ParameterName & " = '" & vParam.Value.ToString & "'" & vbCrLf)
                                 Case "datetime", "smalldatetime"
-                                    sw.Write("Declare " & vParam.ParameterName & " As " & vParam.SqlDbType.ToString & vbCrLf)
+                                    sw.Write("Declare " & vParam.ParameterName & " As " & vTypeName & vbCrLf)
                                     Try
                                         sw.Write("Set " & vParam.ParameterName & " = '" & Format(CDate(vParam.Value.ToString), "yyyy/MM/dd HH:mm:ss") & "'" & vbCrLf)
                                     Catch ex As Exception
@@ -395,7 +395,7 @@ Public Class DBBaseTool
                                     End Try
 
                                 Case Else
-                                    sw.Write("Declare " & vParam.ParameterName & " As " & vParam.SqlDbType.ToString & vbCrLf)
+                                    sw.Write("Declare " & vParam.ParameterName & " As " & vTypeName & vbCrLf)
                                     sw.Write("Set " & vParam.ParameterName & " = " & vParam.Value.ToString & vbCrLf)
                             End Select
 

@@ -99,6 +99,17 @@ Public Class SQLiteToolTests
     End Sub
 
     <Fact>
+    Public Sub SqlLogHoldsParameterisedStatementsAndTheEntriesAfterThem()
+        IO.File.Delete(LogPath)
+        DBSQLiteTool.InsertData("People", Person(1, "Ann"))
+        DBSQLiteTool.GetDBExec("Delete From People")
+        Dim log As String = IO.File.ReadAllText(LogPath)
+        Assert.Contains(String.Join(vbCrLf, "--參數個數：2", "Declare @parID As Int32", "Set @parID = 1",
+                                    "Declare @parName As String(6)", "Set @parName = 'Ann'", " Insert Into  People ( ID, Name )  "), log)
+        Assert.EndsWith(vbCrLf & "Delete From People" & vbCrLf & New String("-"c, 60) & vbCrLf & vbCrLf, log)
+    End Sub
+
+    <Fact>
     Public Sub ParameterHelpers()
         Dim p As SQLiteParameter = DBSQLiteTool.GetSQLiteParameter("Name", "abc", DbType.String)
         Assert.Equal("@parName", p.ParameterName)
