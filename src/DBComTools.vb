@@ -857,24 +857,24 @@ Public Class DBComTools
             parCm.Parameters.Add(vCrParam)
         Next
 
-        ''!!!VALMEVAN Server端，數據表進行更新必順要含有keyColumn才能更新數據
-        If vWhereInfo = "" Then
-            ' Refusing to run without a key parameter keeps an Update from touching every row of
-            ' the table.
-            Throw New Exception("並未指定條件參數。")
-        End If
-
-        Dim vSqlTxt As String = " Update " _
-                              & parTableName & " Set " & vbCrLf _
-                              & vColumnValue _
-                              & " Where " & vWhereInfo
-
-        With parCm
-            .CommandText = vSqlTxt
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ''!!!VALMEVAN Server端，數據表進行更新必順要含有keyColumn才能更新數據
+            If vWhereInfo = "" Then
+                ' Refusing to run without a key parameter keeps an Update from touching every row of
+                ' the table.
+                Throw New Exception("並未指定條件參數。")
+            End If
+
+            Dim vSqlTxt As String = " Update " _
+                                  & parTableName & " Set " & vbCrLf _
+                                  & vColumnValue _
+                                  & " Where " & vWhereInfo
+
+            With parCm
+                .CommandText = vSqlTxt
+                .CommandType = CommandType.Text
+            End With
+
             GetDBVal(parCm)
             ' Commit only a transaction this call began. A transaction from the caller stays open
             ' for the caller to finish.
@@ -993,21 +993,21 @@ Public Class DBComTools
 
         Next
 
-        ''!!!VALMEVAN Server端，數據表進行更新必順要含有keyColumn才能更新數據
-        If vWhereInfo = "" Then
-            ' Same guard as UpdateData: without an "@parOld" key parameter nothing is deleted.
-            Throw New Exception("並未指定條件參數。")
-        End If
-
-        ' Example: "@parOldId" on table T gives " Delete From T Where Id=@parOldId".
-        Dim vSqlTxt As String = " Delete From " & parTableName & " Where " & vWhereInfo
-
-        With parCm
-            .CommandText = vSqlTxt
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ''!!!VALMEVAN Server端，數據表進行更新必順要含有keyColumn才能更新數據
+            If vWhereInfo = "" Then
+                ' Same guard as UpdateData: without an "@parOld" key parameter nothing is deleted.
+                Throw New Exception("並未指定條件參數。")
+            End If
+
+            ' Example: "@parOldId" on table T gives " Delete From T Where Id=@parOldId".
+            Dim vSqlTxt As String = " Delete From " & parTableName & " Where " & vWhereInfo
+
+            With parCm
+                .CommandText = vSqlTxt
+                .CommandType = CommandType.Text
+            End With
+
             GetDBVal(parCm)
             If vIsNewCn Then
                 parTrans.Commit()

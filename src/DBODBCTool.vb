@@ -1039,17 +1039,17 @@ Public Class DBODBCTool
         For Each objParam As OdbcParameter In parObjParams
             If objParam.ParameterName.IndexOf("@parOld") = 0 Then parCm.Parameters.Add(objParam)
         Next
-        '並未指定條件參數
-        If strAllFieldWhereSetList = "" Then
-            ' An update with no "@parOld" parameter is refused, so this method never issues an
-            ' UPDATE that would touch every row.
-            Throw New Exception("並未指定條件參數。")
-        End If
-
-        parCm.CommandText = " Update " & parTableName & " Set " & ControlChars.CrLf & strAllFieldSetList & " Where " & strAllFieldWhereSetList
-        parCm.CommandType = CommandType.Text
-
         Try
+            '並未指定條件參數
+            If strAllFieldWhereSetList = "" Then
+                ' An update with no "@parOld" parameter is refused, so this method never issues an
+                ' UPDATE that would touch every row.
+                Throw New Exception("並未指定條件參數。")
+            End If
+
+            parCm.CommandText = " Update " & parTableName & " Set " & ControlChars.CrLf & strAllFieldSetList & " Where " & strAllFieldWhereSetList
+            parCm.CommandType = CommandType.Text
+
             Try
                 DBBaseTool.WriteToFile(parCm.CommandText, parCm)
             Catch ex As Exception
@@ -1169,18 +1169,18 @@ Public Class DBODBCTool
             End With
         Next
 
-        ' A delete with no "@parOld" parameter is refused, so this method never issues a DELETE
-        ' without a WHERE clause.
-        If strAllFieldWhereSetList = "" Then
-            Throw New Exception("並未指定條件參數。")
-        End If
-
-        Dim strSql As String
-        strSql = " Delete From " & parTableName & " Where " & strAllFieldWhereSetList
-        parCm.CommandText = strSql
-        parCm.CommandType = CommandType.Text
-
         Try
+            ' A delete with no "@parOld" parameter is refused, so this method never issues a DELETE
+            ' without a WHERE clause.
+            If strAllFieldWhereSetList = "" Then
+                Throw New Exception("並未指定條件參數。")
+            End If
+
+            Dim strSql As String
+            strSql = " Delete From " & parTableName & " Where " & strAllFieldWhereSetList
+            parCm.CommandText = strSql
+            parCm.CommandType = CommandType.Text
+
             GetDBVal(parCm)
 
             If tmpBln Then

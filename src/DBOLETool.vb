@@ -527,17 +527,17 @@ Public Class DBOLETool
             End With
         Next
 
-        ' At least one @parOld parameter is required. The check runs before execution, so this
-        ' method never issues an Update without a Where clause.
-        If strCond = "" Then Throw New Exception("並未指定條件參數。")
-
-        strExeTxt = " Update " + parTableName + " Set " + vbCrLf + strSet + " Where " + strCond
-        With parOleCm
-            .CommandText = strExeTxt
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ' At least one @parOld parameter is required. The check runs before execution, so this
+            ' method never issues an Update without a Where clause.
+            If strCond = "" Then Throw New Exception("並未指定條件參數。")
+
+            strExeTxt = " Update " + parTableName + " Set " + vbCrLf + strSet + " Where " + strCond
+            With parOleCm
+                .CommandText = strExeTxt
+                .CommandType = CommandType.Text
+            End With
+
             Try
                 DBBaseTool.WriteToFile(parOleCm.CommandText, parOleCm)
             Catch ex As Exception
@@ -628,17 +628,17 @@ Public Class DBOLETool
             End With
         Next
 
-        ' Without an @parOld parameter the exception is raised before execution, so this method
-        ' never issues a Delete without a Where clause.
-        If strCond = "" Then Throw New Exception("並未指定條件參數。")
-
-        strExeTxt = " Delete From " + parTableName + " Where " + strCond
-        With parOleCm
-            .CommandText = strExeTxt
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ' Without an @parOld parameter the exception is raised before execution, so this method
+            ' never issues a Delete without a Where clause.
+            If strCond = "" Then Throw New Exception("並未指定條件參數。")
+
+            strExeTxt = " Delete From " + parTableName + " Where " + strCond
+            With parOleCm
+                .CommandText = strExeTxt
+                .CommandType = CommandType.Text
+            End With
+
             GetDBVal(parOleCm)
             If mustClose Then parOleTrans.Commit()
             Return "Y"

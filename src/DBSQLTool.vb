@@ -1666,29 +1666,29 @@ Public Class DBSQLTool
             End With
         Next
 
-        ' At least one @parOld parameter is required, so this never issues an update without a
-        ' condition. With only @parOld parameters the SET list is empty, and the server rejects
-        ' the statement.
-        If (strWhere = "") Then
-            Throw (New Exception("並未指定條件參數。"))
-        End If
-
-        '組成sql語法
-        Dim strSqlText As String
-        ' Table and column names enter the SQL text as written; only values travel as parameters.
-        strSqlText = " Update " & parTableName & " Set " & vbCrLf _
-                    & strSetValue _
-                    & " Where " & strWhere
-
-
-        ' 設定SQL語法及執行類型
-        With parSqlCm
-            .CommandText = strSqlText
-            ' The Text type lets GetDBVal add the XACT_ABORT prefix when it is enabled.
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ' At least one @parOld parameter is required, so this never issues an update without a
+            ' condition. With only @parOld parameters the SET list is empty, and the server rejects
+            ' the statement.
+            If (strWhere = "") Then
+                Throw (New Exception("並未指定條件參數。"))
+            End If
+
+            '組成sql語法
+            Dim strSqlText As String
+            ' Table and column names enter the SQL text as written; only values travel as parameters.
+            strSqlText = " Update " & parTableName & " Set " & vbCrLf _
+                        & strSetValue _
+                        & " Where " & strWhere
+
+
+            ' 設定SQL語法及執行類型
+            With parSqlCm
+                .CommandText = strSqlText
+                ' The Text type lets GetDBVal add the XACT_ABORT prefix when it is enabled.
+                .CommandType = CommandType.Text
+            End With
+
             Try
                 DBBaseTool.WriteToFile(parSqlCm.CommandText, parSqlCm)
             Catch ex As Exception
@@ -1860,22 +1860,22 @@ Public Class DBSQLTool
             End With
         Next
 
-        ' Without any @parOld parameter the call throws before running, so a delete without a
-        ' condition is never issued.
-        If (strWhere = "") Then
-            Throw (New Exception("並未指定條件參數。"))
-        End If
-
-        '組成sql語法
-        strDeleteValue = " Delete From " & parTableName & " Where " & strWhere
-
-        ' 設定SQL語法及執行類型
-        With parSqlCm
-            .CommandText = strDeleteValue
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ' Without any @parOld parameter the call throws before running, so a delete without a
+            ' condition is never issued.
+            If (strWhere = "") Then
+                Throw (New Exception("並未指定條件參數。"))
+            End If
+
+            '組成sql語法
+            strDeleteValue = " Delete From " & parTableName & " Where " & strWhere
+
+            ' 設定SQL語法及執行類型
+            With parSqlCm
+                .CommandText = strDeleteValue
+                .CommandType = CommandType.Text
+            End With
+
             'Execute SQL
             GetDBVal(parSqlCm)
 

@@ -811,21 +811,21 @@ Public Class DBSQLiteTool
             End With
         Next
 
-        ' Refusing an update with no "@parOld" parameter keeps the statement from touching every
-        ' row of the table.
-        If strWhereCond = "" Then
-            Throw New Exception("並未指定條件參數。")
-        Else
-            strSql = " Update " & parTableName & " Set " & vbCrLf & _
-                strFldValPair & " Where " & strWhereCond
-        End If
-
-        With parCm
-            .CommandText = strSql
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ' Refusing an update with no "@parOld" parameter keeps the statement from touching every
+            ' row of the table.
+            If strWhereCond = "" Then
+                Throw New Exception("並未指定條件參數。")
+            Else
+                strSql = " Update " & parTableName & " Set " & vbCrLf & _
+                    strFldValPair & " Where " & strWhereCond
+            End If
+
+            With parCm
+                .CommandText = strSql
+                .CommandType = CommandType.Text
+            End With
+
             Try
                 DBBaseTool.WriteToFile(parCm.CommandText, parCm)
             Catch ex As Exception
@@ -951,20 +951,20 @@ Public Class DBSQLiteTool
             End With
         Next
 
-        ' Same guard as in UpdateData: without a condition the delete would empty the table.
-        If strWhereCond = "" Then
-            Throw New Exception("並未指定條件參數。")
-        Else
-            strSql = " Delete From " & parTableName & " Where " & strWhereCond
-
-        End If
-
-        With parCm
-            .CommandText = strSql
-            .CommandType = CommandType.Text
-        End With
-
         Try
+            ' Same guard as in UpdateData: without a condition the delete would empty the table.
+            If strWhereCond = "" Then
+                Throw New Exception("並未指定條件參數。")
+            Else
+                strSql = " Delete From " & parTableName & " Where " & strWhereCond
+
+            End If
+
+            With parCm
+                .CommandText = strSql
+                .CommandType = CommandType.Text
+            End With
+
             GetDBVal(parCm)
             If (blnNeedClose) Then
                 parTrans.Commit()

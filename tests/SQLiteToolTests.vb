@@ -99,6 +99,12 @@ Public Class SQLiteToolTests
     End Sub
 
     <Fact>
+    Public Sub RefusalWithoutOldKeyEndsItsOwnTransaction()
+        Assert.Throws(Of Exception)(Function() DBSQLiteTool.UpdateData("People", Params(DBSQLiteTool.GetSQLiteParameter("Name", "Anna", "NVarChar"))))
+        Assert.Equal("Y", DBSQLiteTool.InsertData("People", Person(1, "Ann")))
+    End Sub
+
+    <Fact>
     Public Sub SqlLogHoldsParameterisedStatementsAndTheEntriesAfterThem()
         IO.File.Delete(LogPath)
         DBSQLiteTool.InsertData("People", Person(1, "Ann"))
