@@ -220,9 +220,13 @@ Public Class DBComTools
                                 .Parameters.Add(vCrObjPar)
                             Next
                         Case LCase("OleDb")
-
+                            For Each vCrObjPar As DbParameter In Params
+                                .Parameters.Add(vCrObjPar)
+                            Next
                         Case LCase("Oracle")
-
+                            For Each vCrObjPar As DbParameter In Params
+                                .Parameters.Add(vCrObjPar)
+                            Next
                         Case LCase("ADO")
 
                         Case LCase("MySql")
@@ -230,6 +234,10 @@ Public Class DBComTools
                                 .Parameters.Add(vCrObjPar)
                             Next
                         Case Else
+                            ' Any other DBType gives a SqlConnection (NewCn).
+                            For Each vCrObjPar As DbParameter In Params
+                                .Parameters.Add(vCrObjPar)
+                            Next
 
                     End Select
 

@@ -676,7 +676,7 @@ Public Class DBOLETool
             .OleDbType = GetOleDbParamDataType(parParamDataType)
             If parParamName.IndexOf("@") <> 0 Then parParamName = "@par" + parParamName
             .ParameterName = parParamName
-            .Value = GetOleParamVal(CObj(CObj(parParamVal)), .OleDbType)
+            .Value = GetOleParamVal(CObj(CObj(parParamVal)), .DbType)
             .Size = 0
         End With
 

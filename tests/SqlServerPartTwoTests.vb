@@ -115,6 +115,15 @@ Public Class ComToolsSqlServerTests
     End Sub
 
     <Fact>
+    Public Sub UnknownDBTypeQueriesSqlServerWithItsParameters()
+        SetAppSetting("DBType", "Sql2019")
+        DBComTools.InsertData("People", SQLToolTests.Person(1, "Ann"))
+        DBComTools.InsertData("People", SQLToolTests.Person(2, "Bob"))
+        Dim dt As DataTable = DBComTools.GetDBTable("Select Name From People Where ID > @parID", Params(DBSQLTool.GetSqlParameter("ID", 1, "Int")))
+        Assert.Equal({"Bob"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub InsertUpdateDeleteOwnAndCallersTransaction()
         Assert.Equal("Y", DBComTools.InsertData("People", SQLToolTests.Person(1, "Ann")))
         Assert.Equal("Y", DBComTools.UpdateData("People", Params(DBSQLTool.GetSqlParameter("Name", "Anna", "NVarChar"), DBSQLTool.GetSqlParameter("OldID", 1, "Int"))))
