@@ -1261,9 +1261,9 @@ Public Class DBODBCTool
                 Return OdbcType.Date
             Case LCase("DateTime")
                 Return OdbcType.DateTime
-            ' "Float" maps to OdbcType.Decimal, while "Double" maps to OdbcType.Double.
+            ' "Float" and "Double" both map to OdbcType.Double, ODBC's double-precision float.
             Case LCase("Float")
-                Return OdbcType.Decimal
+                Return OdbcType.Double
             Case LCase("Double")
                 Return OdbcType.Double
             Case LCase("Image")

@@ -228,23 +228,26 @@ Public Class DBSQLTool
 
         End Try
 
-        If (parFillWithSchemaFlag) Then
-            ' Mapped schema adds column types, lengths, nullability and the primary key before the
-            ' rows arrive. With a key present, Fill merges rows with the same key instead of
-            ' adding duplicates.
-            SqlDa.FillSchema(dtTemp, System.Data.SchemaType.Mapped)
-        End If
+        Try
+            If (parFillWithSchemaFlag) Then
+                ' Mapped schema adds column types, lengths, nullability and the primary key before the
+                ' rows arrive. With a key present, Fill merges rows with the same key instead of
+                ' adding duplicates.
+                SqlDa.FillSchema(dtTemp, System.Data.SchemaType.Mapped)
+            End If
 
-        SqlDa.Fill(dtTemp)
-
-        If (blnOpenCnFlag) Then
-            With parSqlCm
-                ' CloseCn takes parSqlCm ByRef. So when the connection was created here, the
-                ' caller's command variable comes back as Nothing from GetDBTable(parSqlCm) and
-                ' GetDBTableWithSchema(parSqlCm), and the command is disposed.
-                CloseCn(.Connection, parSqlCm)
-            End With
-        End If
+            SqlDa.Fill(dtTemp)
+        Finally
+            If (blnOpenCnFlag) Then
+                With parSqlCm
+                    ' CloseCn takes parSqlCm ByRef. So when the connection was created here, the
+                    ' caller's command variable comes back as Nothing from GetDBTable(parSqlCm) and
+                    ' GetDBTableWithSchema(parSqlCm), and the command is disposed, also when the
+                    ' query fails.
+                    CloseCn(.Connection, parSqlCm)
+                End With
+            End If
+        End Try
 
         ' The caller owns the returned table. It is a new DataTable even when the query returns no
         ' rows, never Nothing.
@@ -731,11 +734,14 @@ Public Class DBSQLTool
 
         End Try
 
-        Dim objResult As Object = SqlCm.ExecuteScalar
-
-        If (blnOpenCnFlag) Then
-            CloseCn(parCn, SqlCm)
-        End If
+        Dim objResult As Object
+        Try
+            objResult = SqlCm.ExecuteScalar
+        Finally
+            If (blnOpenCnFlag) Then
+                CloseCn(parCn, SqlCm)
+            End If
+        End Try
 
         Return objResult
     End Function
@@ -793,16 +799,16 @@ Public Class DBSQLTool
 
             End Try
 
-            objResult = .ExecuteScalar
+            Try
+                objResult = .ExecuteScalar
+            Finally
+                If (blnOpenCnFlag) Then
+                    ' When the connection was created here, the caller's command variable is Nothing
+                    ' afterwards, because CloseCn takes it ByRef and the command is disposed.
+                    CloseCn(.Connection, parSqlCm)
+                End If
+            End Try
         End With
-
-        If (blnOpenCnFlag) Then
-            With parSqlCm
-                ' When the connection was created here, the caller's command variable is Nothing
-                ' afterwards, because CloseCn takes it ByRef and the command is disposed.
-                CloseCn(.Connection, parSqlCm)
-            End With
-        End If
 
         Return objResult
     End Function
@@ -890,15 +896,18 @@ Public Class DBSQLTool
 
         ' ExecuteNonQuery counts rows touched by INSERT, UPDATE and DELETE. Other statements, or
         ' SET NOCOUNT ON, give -1, and the XACT_ABORT prefix adds nothing to the count.
-        Dim objResult As Object = SqlCm.ExecuteNonQuery
-
-        If (blnOpenCnFlag) Then
-            CloseCn(parCn, SqlCm)
-        Else
-            ' On the caller's connection the command is only cancelled, not disposed, and the
-            ' connection stays open.
-            SqlCm.Cancel()
-        End If
+        Dim objResult As Object
+        Try
+            objResult = SqlCm.ExecuteNonQuery
+        Finally
+            If (blnOpenCnFlag) Then
+                CloseCn(parCn, SqlCm)
+            Else
+                ' On the caller's connection the command is only cancelled, not disposed, and the
+                ' connection stays open.
+                SqlCm.Cancel()
+            End If
+        End Try
 
         Return CInt(objResult)
     End Function
@@ -968,14 +977,14 @@ Public Class DBSQLTool
 
             End Try
 
-            objResult = .ExecuteNonQuery
+            Try
+                objResult = .ExecuteNonQuery
+            Finally
+                If (blnOpenCnFlag) Then
+                    CloseCn(.Connection, parSqlCm)
+                End If
+            End Try
         End With
-
-        If (blnOpenCnFlag) Then
-            With parSqlCm
-                CloseCn(.Connection, parSqlCm)
-            End With
-        End If
 
         ' The count is converted with CInt, so -1 passes through unchanged.
         Return CInt(objResult)
@@ -1351,6 +1360,7 @@ Public Class DBSQLTool
             If (parSqlCn Is Nothing) Then
                 If (parSqlTrans Is Nothing) Then
                     parSqlCn = NewCn()
+                    parSqlCn.Open()
                     parSqlTrans = parSqlCn.BeginTransaction()
                 Else
                     parSqlCn = parSqlTrans.Connection
@@ -1366,6 +1376,9 @@ Public Class DBSQLTool
                 End If
 
                 If (parSqlTrans Is Nothing) Then
+                    If (parSqlCn.State = ConnectionState.Closed) Then
+                        parSqlCn.Open()
+                    End If
                     parSqlTrans = parSqlCn.BeginTransaction()
                 End If
 
@@ -1637,8 +1650,9 @@ Public Class DBSQLTool
         ' For example, @parName and @parOldID give " Update T Set Name=@parName Where
         ' ID=@parOldID". Returns "Y" on success; any failure is thrown.
         Dim blnNewTrans As Boolean
-        ' When this returns True, this method owns the transaction and connection: it commits or
-        ' rolls back and then closes them. Otherwise the caller does all of that.
+        ' When this returns True, this method owns the transaction: it commits or rolls back, and
+        ' closes the connection too when it was made here. Otherwise the caller does all of that.
+        Dim blnNewCn As Boolean = parSqlCn Is Nothing
         blnNewTrans = CheckConnection(parSqlCn, parSqlTrans, parSqlCm)
 
         Dim strWhere As String = ""
@@ -1712,14 +1726,16 @@ Public Class DBSQLTool
 
             Throw (e)
         Finally
-            ' The ByRef variables still point at the disposed command and the closed connection.
-            ' They are not set to Nothing, so callers must not reuse them after a run this method
-            ' owned.
+            ' The ByRef variables still point at the disposed command and, when it was made here, the
+            ' closed connection. They are not set to Nothing, so callers must not reuse them after
+            ' a run this method owned; a connection the caller gave stays open.
             If (blnNewTrans) Then
                 ' Close the connection explicitly
                 parSqlCm.Dispose()
-                parSqlCn.Close()
-                parSqlCn.Dispose()
+                If (blnNewCn) Then
+                    parSqlCn.Close()
+                    parSqlCn.Dispose()
+                End If
             End If
         End Try
     End Function
@@ -1747,6 +1763,7 @@ Public Class DBSQLTool
         Dim blnNewTrans As Boolean
 
         '''''''' 設定SQL連線
+        Dim blnNewCn As Boolean = parSqlCn Is Nothing
         blnNewTrans = CheckConnection(parSqlCn, parSqlTrans, parSqlCm)
 
         Dim strSetField As String
@@ -1811,8 +1828,10 @@ Public Class DBSQLTool
             If (blnNewTrans) Then
                 ' Close the connection explicitly
                 parSqlCm.Dispose()
-                parSqlCn.Close()
-                parSqlCn.Dispose()
+                If (blnNewCn) Then
+                    parSqlCn.Close()
+                    parSqlCn.Dispose()
+                End If
             End If
         End Try
     End Function
@@ -1837,6 +1856,7 @@ Public Class DBSQLTool
         ' @parOldID gives " Delete From T Where ID=@parOldID". Returns "Y" on success; any failure
         ' is thrown.
         Dim blnNewTrans As Boolean
+        Dim blnNewCn As Boolean = parSqlCn Is Nothing
         blnNewTrans = CheckConnection(parSqlCn, parSqlTrans, parSqlCm)
 
 
@@ -1895,8 +1915,10 @@ Public Class DBSQLTool
         Finally
             If (blnNewTrans) Then
                 parSqlCm.Dispose()
-                parSqlCn.Close()
-                parSqlCn.Dispose()
+                If (blnNewCn) Then
+                    parSqlCn.Close()
+                    parSqlCn.Dispose()
+                End If
             End If
         End Try
     End Function
@@ -1988,9 +2010,9 @@ Public Class DBSQLTool
                 Return SqlDbType.DateTime2
             Case LCase("DateTimeOffset")
                 Return SqlDbType.DateTimeOffset
-            Case LCase("Float")
+            Case LCase("Decimal")
                 Return SqlDbType.Decimal
-            Case LCase("Binary")
+            Case LCase("Float")
                 Return SqlDbType.Float
             Case LCase("Image")
                 Return SqlDbType.Image

@@ -1060,7 +1060,7 @@ Public Class DBSQLiteTool
         ElseIf p1 = LCase("Double") Then
             Return DbType.Double
         ElseIf p1 = LCase("Float") Then
-            Return DbType.Decimal
+            Return DbType.Double
         ElseIf p1 = LCase("Binary") Then
             Return DbType.DateTime
         ElseIf p1 = LCase("Int") Then

@@ -103,7 +103,7 @@ Public Class ODBCToolTests
         Assert.Equal({"@parName", "abc"}, {p.ParameterName, p.Value})
         Assert.Equal("@Own", DBODBCTool.GetParameter("@Own", 1, "Int").ParameterName)
         Assert.Equal(OdbcType.NVarChar, DBODBCTool.GetParameter("Name", "abc", "nvarchar").OdbcType)
-        Assert.Equal({OdbcType.Decimal, OdbcType.Double, OdbcType.SmallInt}, {"Float", "Double", "SMALLINT"}.Select(AddressOf DBODBCTool.GetParamDataType).ToArray())
+        Assert.Equal({OdbcType.Double, OdbcType.Double, OdbcType.SmallInt}, {"Float", "Double", "SMALLINT"}.Select(AddressOf DBODBCTool.GetParamDataType).ToArray())
         Assert.Equal(DBNull.Value, DBODBCTool.GetParameter("Age", "", OdbcType.Int).Value)
         Assert.Equal(" ", DBODBCTool.GetParamVal(" ", OdbcType.VarChar))
         Assert.Equal("", DBODBCTool.GetParamVal("", Nothing))

@@ -98,6 +98,30 @@ Public Class SQLToolTests
         Assert.Contains("UNIQUE", ex.Message)
         Assert.Equal("Y", DBSQLTool.DeleteData("People", Params(DBSQLTool.GetSqlParameter("OldID", 1, "Int"))))
         Assert.Equal("Bob", Names())
+
+        ' On the caller's connection without a transaction: committed, and the connection stays open.
+        Dim cn As SqlConnection = DBSQLTool.NewCn()
+        Assert.Equal("Y", DBSQLTool.InsertData("People", Person(3, "Cy"), Nothing, cn))
+        Assert.Equal(ConnectionState.Open, cn.State)
+        DBSQLTool.UpdateData("People", Params(DBSQLTool.GetSqlParameter("Name", "Cyd", "NVarChar"), DBSQLTool.GetSqlParameter("OldID", 3, "Int")), Nothing, cn)
+        DBSQLTool.DeleteData("People", Params(DBSQLTool.GetSqlParameter("OldID", 2, "Int")), Nothing, cn)
+        Assert.Equal("Cyd", Names(cn))
+        DBSQLTool.CloseCn(cn)
+        Assert.Equal("Cyd", Names())
+    End Sub
+
+    <Fact>
+    Public Sub FailedQueriesCloseTheConnectionTheyMade()
+        Dim cn As SqlConnection = Nothing
+        Assert.Throws(Of SqlException)(Function() DBSQLTool.GetDBVal("Select Nope From People", Nothing, cn, Nothing))
+        Assert.Null(cn)
+        Assert.Throws(Of SqlException)(Function() DBSQLTool.GetDBExec("Update People Set Nope = 1", Nothing, cn, Nothing))
+        Assert.Null(cn)
+        For Each run As Func(Of SqlCommand, Object) In {Function(c) DBSQLTool.GetDBTable(c), Function(c) DBSQLTool.GetDBVal(c), Function(c) DBSQLTool.GetDBExec(c)}
+            Dim cm As New SqlCommand("Select Nope From People")
+            Assert.Throws(Of SqlException)(Function() run(cm))
+            Assert.Equal(ConnectionState.Closed, If(cm.Connection?.State, ConnectionState.Closed))
+        Next
     End Sub
 
     <Fact>
@@ -122,8 +146,8 @@ Public Class SQLToolTests
         Dim p As SqlParameter = DBSQLTool.GetSqlParameter("Name", "abc", SqlDbType.NVarChar)
         Assert.Equal({"@parName", "abc"}, {p.ParameterName, p.Value})
         Assert.Equal("@Own", DBSQLTool.GetSqlParameter("@Own", 1, "Int").ParameterName)
-        Assert.Equal({SqlDbType.NVarChar, SqlDbType.Decimal, SqlDbType.UniqueIdentifier, SqlDbType.BigInt},
-                     {"nvarchar", "Float", "UNIQUEIDENTIFIER", "unknown"}.Select(AddressOf DBSQLTool.GetSqlParamDataType).ToArray())
+        Assert.Equal({SqlDbType.NVarChar, SqlDbType.Float, SqlDbType.Decimal, SqlDbType.UniqueIdentifier, SqlDbType.BigInt},
+                     {"nvarchar", "Float", "decimal", "UNIQUEIDENTIFIER", "unknown"}.Select(AddressOf DBSQLTool.GetSqlParamDataType).ToArray())
         Assert.True(CType(DBSQLTool.GetSqlParamVal("", SqlDbType.Int), SqlInt32).IsNull)
         Assert.True(CType(DBSQLTool.GetSqlParamVal(DBNull.Value, SqlDbType.TinyInt), SqlInt16).IsNull)
         Assert.Equal("", DBSQLTool.GetSqlParamVal("", SqlDbType.NVarChar))
@@ -141,8 +165,8 @@ Public Class SQLToolTests
         Dim g As Guid = Guid.NewGuid()
         Dim values As New DBBaseTool.ParameterCollection From {
             DBSQLTool.GetSqlParameter("ID", 5000000000L, "BigInt"), DBSQLTool.GetSqlParameter("I", -7, "Int"), DBSQLTool.GetSqlParameter("S", 300, "SmallInt"),
-            DBSQLTool.GetSqlParameter("T", 200, "TinyInt"), DBSQLTool.GetSqlParameter("B", True, "Bit"), DBSQLTool.GetSqlParameter("F", 2.5, SqlDbType.Float),
-            DBSQLTool.GetSqlParameter("R", 1.5F, "Real"), DBSQLTool.GetSqlParameter("D", 12.34D, "Float"), DBSQLTool.GetSqlParameter("M", 9.99D, "Money"),
+            DBSQLTool.GetSqlParameter("T", 200, "TinyInt"), DBSQLTool.GetSqlParameter("B", True, "Bit"), DBSQLTool.GetSqlParameter("F", 2.5, "Float"),
+            DBSQLTool.GetSqlParameter("R", 1.5F, "Real"), DBSQLTool.GetSqlParameter("D", 12.34D, "Decimal"), DBSQLTool.GetSqlParameter("M", 9.99D, "Money"),
             DBSQLTool.GetSqlParameter("DT", New Date(2024, 5, 6, 7, 8, 9), "DateTime"), DBSQLTool.GetSqlParameter("DA", New Date(2024, 5, 6), "Date"),
             DBSQLTool.GetSqlParameter("C", "abc", "Char"), DBSQLTool.GetSqlParameter("VC", "héllo", "VarChar"), DBSQLTool.GetSqlParameter("NC", "xyz", "NChar"),
             DBSQLTool.GetSqlParameter("NVC", "日本", "NVarChar"), DBSQLTool.GetSqlParameter("TX", "long", "Text"), DBSQLTool.GetSqlParameter("NTX", "長い", "NText"),
@@ -178,6 +202,15 @@ Public Class SQLToolTests
         Assert.Equal(2, cm3.ExecuteScalar())
         DBSQLTool.CloseCn(cn2, cm3)
         DBSQLTool.CloseCn(cn, cm)
+
+        ' A command alone, or with a closed connection: the connection is opened for the transaction begun here.
+        For Each given As SqlConnection In {Nothing, DBSQLTool.NewCn()}
+            Dim cn4 As SqlConnection = given, trans4 As SqlTransaction = Nothing, cm4 As New SqlCommand("Select Count(*) From People")
+            Assert.False(DBSQLTool.CheckConnection(cn4, trans4, cm4))
+            Assert.Equal(2, cm4.ExecuteScalar())
+            trans4.Rollback()
+            DBSQLTool.CloseCn(cn4, cm4)
+        Next
     End Sub
 
     <Fact>
