@@ -827,9 +827,10 @@ Public Class DBComTools
     ''' <returns>'Y'=成功</returns>
     Public Shared Function UpdateData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As DbCommand = Nothing, Optional ByRef parCn As DbConnection = Nothing, Optional ByRef parTrans As DbTransaction = Nothing) As String
 
-        ' The returned flag is the only sign that this call owns the transaction and connection.
-        ' It drives the commit, rollback and cleanup below, so a command or transaction supplied
-        ' by the caller is never committed or closed here.
+        ' The returned flag is the sign that this call owns the transaction. It drives the commit,
+        ' rollback and cleanup below, so a command or transaction supplied by the caller is never
+        ' committed or closed here, and a connection supplied by the caller stays open.
+        Dim blnNewCn As Boolean = parCn Is Nothing
         Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
@@ -901,8 +902,10 @@ Public Class DBComTools
             ' This runs on success and on failure, but only for objects created by this call.
             If vIsNewCn Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
 
@@ -918,6 +921,7 @@ Public Class DBComTools
     ''' <returns>'Y'=成功</returns>
     Public Shared Function InsertData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As DbCommand = Nothing, Optional ByRef parCn As DbConnection = Nothing, Optional ByRef parTrans As DbTransaction = Nothing) As String
 
+        Dim blnNewCn As Boolean = parCn Is Nothing
         Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
@@ -967,8 +971,10 @@ Public Class DBComTools
         Finally
             If vIsNewCn Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
 
@@ -977,6 +983,7 @@ Public Class DBComTools
     Public Shared Function DeleteData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As DbCommand = Nothing, Optional ByRef parCn As DbConnection = Nothing, Optional ByRef parTrans As DbTransaction = Nothing) As String
 
 
+        Dim blnNewCn As Boolean = parCn Is Nothing
         Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
@@ -1031,8 +1038,10 @@ Public Class DBComTools
         Finally
             If vIsNewCn Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
 

@@ -126,33 +126,36 @@ Public Class DBODBCTool
             End If
 
             Dim sqlda As New OdbcDataAdapter
-            With sqlda
-                .SelectCommand = parCm
-                .SelectCommand.Transaction = parCm.Transaction
-                Dim dtb As New DataTable
+            Try
+                With sqlda
+                    .SelectCommand = parCm
+                    .SelectCommand.Transaction = parCm.Transaction
+                    Dim dtb As New DataTable
 
-                ' A failure in the log write is swallowed so that logging can never stop the
-                ' query.
-                Try
-                    DBBaseTool.WriteToFile(.SelectCommand.CommandText, .SelectCommand)
-                Catch ex As Exception
+                    ' A failure in the log write is swallowed so that logging can never stop the
+                    ' query.
+                    Try
+                        DBBaseTool.WriteToFile(.SelectCommand.CommandText, .SelectCommand)
+                    Catch ex As Exception
 
-                End Try
+                    End Try
 
-                ' FillSchema runs before Fill so the table gets column types, keys and constraints
-                ' from the source before rows are loaded.
-                If parFillWithSchemaFlag Then
-                    .FillSchema(dtb, SchemaType.Mapped)
+                    ' FillSchema runs before Fill so the table gets column types, keys and constraints
+                    ' from the source before rows are loaded.
+                    If parFillWithSchemaFlag Then
+                        .FillSchema(dtb, SchemaType.Mapped)
+                    End If
+                    .Fill(dtb)
+                    GetDBTableBase = dtb
+                End With
+            Finally
+                '關閉與清除連接
+                If blnOpenNewCnFlag Then
+                    ' CloseCn also disposes the command and clears the caller's ByRef command
+                    ' variable.
+                    CloseCn(.Connection, parCm)
                 End If
-                .Fill(dtb)
-                GetDBTableBase = dtb
-            End With
-            '關閉與清除連接
-            If blnOpenNewCnFlag Then
-                ' CloseCn also disposes the command and clears the caller's ByRef command
-                ' variable.
-                CloseCn(.Connection, parCm)
-            End If
+            End Try
         End With
     End Function
 
@@ -407,12 +410,15 @@ Public Class DBODBCTool
         End Try
 
         Dim rtnObj As Object
-        rtnObj = tmpCm.ExecuteScalar()
-        ' The scalar is read before the connection is closed; for an empty result set
-        ' ExecuteScalar returns Nothing.
-        If blnOpenNewCnFlag Then
-            CloseCn(parCn, tmpCm)
-        End If
+        Try
+            rtnObj = tmpCm.ExecuteScalar()
+        Finally
+            ' The scalar is read before the connection is closed; for an empty result set
+            ' ExecuteScalar returns Nothing.
+            If blnOpenNewCnFlag Then
+                CloseCn(parCn, tmpCm)
+            End If
+        End Try
         Return rtnObj
     End Function
 
@@ -448,20 +454,23 @@ Public Class DBODBCTool
             End Try
 
             Dim rtnObj As Object
-            rtnObj = .ExecuteScalar()
             Dim tmpCm As OdbcCommand
             Dim tmpCn As OdbcConnection
-            ' Runs only when this call created the connection. CloseCn sets both ByRef arguments
-            ' to Nothing, so tmpCn is Nothing when it is put back on the command. The command's
-            ' Connection therefore ends up cleared, and the caller's command variable, passed
-            ' ByRef all the way down, is Nothing on return. The scalar saved in rtnObj is still
-            ' returned.
-            If blnOpenNewCnFlag Then
-                tmpCm = parCm
-                tmpCn = tmpCm.Connection
-                CloseCn(tmpCn, parCm)
-                tmpCm.Connection = tmpCn
-            End If
+            Try
+                rtnObj = .ExecuteScalar()
+            Finally
+                ' Runs only when this call created the connection. CloseCn sets both ByRef arguments
+                ' to Nothing, so tmpCn is Nothing when it is put back on the command. The command's
+                ' Connection therefore ends up cleared, and the caller's command variable, passed
+                ' ByRef all the way down, is Nothing on return. The scalar saved in rtnObj is still
+                ' returned.
+                If blnOpenNewCnFlag Then
+                    tmpCm = parCm
+                    tmpCn = tmpCm.Connection
+                    CloseCn(tmpCn, parCm)
+                    tmpCm.Connection = tmpCn
+                End If
+            End Try
             Return rtnObj
         End With
     End Function
@@ -511,12 +520,15 @@ Public Class DBODBCTool
         Dim rtnObj As Object
         ' ExecuteNonQuery returns the number of affected rows for INSERT, UPDATE and DELETE, and
         ' -1 for other statements.
-        rtnObj = tmpCm.ExecuteNonQuery()
-        If blnOpenNewCnFlag Then
-            CloseCn(parCn, tmpCm)
-        Else
-            tmpCm.Cancel()
-        End If
+        Try
+            rtnObj = tmpCm.ExecuteNonQuery()
+        Finally
+            If blnOpenNewCnFlag Then
+                CloseCn(parCn, tmpCm)
+            Else
+                tmpCm.Cancel()
+            End If
+        End Try
         Return rtnObj
     End Function
 
@@ -553,18 +565,21 @@ Public Class DBODBCTool
             End Try
 
             Dim rtnObj As Object
-            rtnObj = .ExecuteNonQuery()
             Dim tmpCm As OdbcCommand
             Dim tmpCn As OdbcConnection
-            ' Same cleanup as GetDBVal(parCm): a connection opened here is closed and disposed,
-            ' the command's Connection is reset to Nothing, and the caller's ByRef command
-            ' variable comes back as Nothing.
-            If blnOpenNewCnFlag Then
-                tmpCm = parCm
-                tmpCn = tmpCm.Connection
-                CloseCn(tmpCn, parCm)
-                tmpCm.Connection = tmpCn
-            End If
+            Try
+                rtnObj = .ExecuteNonQuery()
+            Finally
+                ' Same cleanup as GetDBVal(parCm): a connection opened here is closed and disposed,
+                ' the command's Connection is reset to Nothing, and the caller's ByRef command
+                ' variable comes back as Nothing.
+                If blnOpenNewCnFlag Then
+                    tmpCm = parCm
+                    tmpCn = tmpCm.Connection
+                    CloseCn(tmpCn, parCm)
+                    tmpCm.Connection = tmpCn
+                End If
+            End Try
             Return rtnObj
         End With
     End Function
@@ -784,6 +799,7 @@ Public Class DBODBCTool
             If parCn Is Nothing Then
                 If parTrans Is Nothing Then
                     parCn = NewCn()
+                    parCn.Open()
                     parTrans = parCn.BeginTransaction
                 Else
                     parCn = parTrans.Connection
@@ -801,6 +817,9 @@ Public Class DBODBCTool
                     'A將空的TransObj傳參數傳入B。若B未能再次偵測到交易物件已取消，會發生No transaction Exception Error。
                 End If
                 If parTrans Is Nothing Then
+                    If parCn.State = ConnectionState.Closed Then
+                        parCn.Open()
+                    End If
                     parTrans = parCn.BeginTransaction
                 End If
                 parCm.Connection = parCn
@@ -1000,8 +1019,9 @@ Public Class DBODBCTool
         Dim tmpBln As Boolean
         ' A True result means this call began the transaction and owns it, so it must commit or
         ' roll back and then dispose the command and close the connection below. It is also True
-        ' when the caller passed a connection but no command and no transaction, and that
-        ' connection is then closed in Finally. On False the caller commits.
+        ' when the caller passed a connection but no command and no transaction; that connection
+        ' stays open for the caller. On False the caller commits.
+        Dim blnNewCn As Boolean = parCn Is Nothing
         tmpBln = CheckConnection(parCn, parTrans, parCm)
 
         Dim strAllFieldSetList As String
@@ -1076,14 +1096,17 @@ Public Class DBODBCTool
             ' from the caller is left open for the caller.
             If tmpBln Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
     End Function
 
     Public Shared Function InsertData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As OdbcCommand = Nothing, Optional ByRef parCn As OdbcConnection = Nothing, Optional ByRef parTrans As OdbcTransaction = Nothing) As String
         Dim tmpBln As Boolean
+        Dim blnNewCn As Boolean = parCn Is Nothing
         tmpBln = CheckConnection(parCn, parTrans, parCm)
 
         Dim strAllFieldList As String
@@ -1134,14 +1157,17 @@ Public Class DBODBCTool
         Finally
             If tmpBln Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
     End Function
 
     Public Shared Function DeleteData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As OdbcCommand = Nothing, Optional ByRef parCn As OdbcConnection = Nothing, Optional ByRef parTrans As OdbcTransaction = Nothing) As String
         Dim tmpBln As Boolean
+        Dim blnNewCn As Boolean = parCn Is Nothing
         tmpBln = CheckConnection(parCn, parTrans, parCm)
 
         Dim strAllFieldSetList As String
@@ -1197,8 +1223,10 @@ Public Class DBODBCTool
         Finally
             If tmpBln Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
     End Function
@@ -1229,16 +1257,18 @@ Public Class DBODBCTool
 
     Public Shared Function GetParameter(ByVal parParamName As String, ByVal parParamVal As Object, ByVal parParamDataType As String) As OdbcParameter
         Dim objParam As New OdbcParameter
+        ' An unknown name gives no OdbcType, and the parameter stays untyped.
+        Dim vDataType As OdbcType = GetParamDataType(parParamDataType)
 
         With objParam
-            .OdbcType = GetParamDataType(parParamDataType)
+            If vDataType <> Nothing Then .OdbcType = vDataType
 
             If parParamName.IndexOf("@") <> 0 Then
                 parParamName = "@par" & parParamName
             End If
 
             .ParameterName = parParamName
-            .Value = GetParamVal(parParamVal, .OdbcType)
+            .Value = GetParamVal(parParamVal, vDataType)
             .IsNullable = True
             .Size = 0
         End With

@@ -503,8 +503,10 @@ Public Class DBOLETool
     ''' </summary>
     Public Shared Function UpdateData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, ByRef parOleCm As OleDb.OleDbCommand, ByRef parOleTrans As OleDb.OleDbTransaction, ByRef parOleCn As OleDb.OleDbConnection) As String
         ' mustClose is True only when CheckConnection created the command and began the
-        ' transaction here. Only then does this method commit, roll back and close. With a
-        ' caller's command or transaction, committing and closing stay with the caller.
+        ' transaction here. Only then does this method commit, roll back and close (a connection the
+        ' caller gave stays open). With a caller's command or transaction, committing and closing
+        ' stay with the caller.
+        Dim blnNewCn As Boolean = parOleCn Is Nothing
         Dim mustClose As Boolean = CheckConnection(parOleCm, parOleTrans, parOleCn)
         Dim strCond As String = "", strSet As String = "", strExeTxt As String
 
@@ -554,8 +556,10 @@ Public Class DBOLETool
         Finally
             If mustClose Then
                 parOleCm.Dispose()
-                parOleCn.Close()
-                parOleCn.Dispose()
+                If blnNewCn Then
+                    parOleCn.Close()
+                    parOleCn.Dispose()
+                End If
             End If
         End Try
     End Function
@@ -563,6 +567,7 @@ Public Class DBOLETool
     Public Shared Function InsertData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parOleCm As OleDb.OleDbCommand = Nothing, Optional ByRef parOleCn As OleDb.OleDbConnection = Nothing, Optional ByRef parOleTrans As OleDb.OleDbTransaction = Nothing) As String
         ' Same ownership rule as UpdateData: commit, rollback and closing happen here only when
         ' mustClose is True.
+        Dim blnNewCn As Boolean = parOleCn Is Nothing
         Dim mustClose As Boolean = CheckConnection(parOleCm, parOleTrans, parOleCn)
         Dim strCols As String = "", strVals As String = "", strExeTxt As String
 
@@ -602,13 +607,16 @@ Public Class DBOLETool
         Finally
             If mustClose Then
                 parOleCm.Dispose()
-                parOleCn.Close()
-                parOleCn.Dispose()
+                If blnNewCn Then
+                    parOleCn.Close()
+                    parOleCn.Dispose()
+                End If
             End If
         End Try
     End Function
 
     Public Shared Function DeleteData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parOleCm As OleDb.OleDbCommand = Nothing, Optional ByRef parOleCn As OleDb.OleDbConnection = Nothing, Optional ByRef parOleTrans As OleDb.OleDbTransaction = Nothing) As String
+        Dim blnNewCn As Boolean = parOleCn Is Nothing
         Dim mustClose As Boolean = CheckConnection(parOleCm, parOleTrans, parOleCn)
         Dim strCond As String = "", strSet As String = "", strExeTxt As String
 
@@ -651,8 +659,10 @@ Public Class DBOLETool
         Finally
             If mustClose Then
                 parOleCm.Dispose()
-                parOleCn.Close()
-                parOleCn.Dispose()
+                If blnNewCn Then
+                    parOleCn.Close()
+                    parOleCn.Dispose()
+                End If
             End If
         End Try
     End Function

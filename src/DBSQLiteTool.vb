@@ -158,12 +158,14 @@ Public Class DBSQLiteTool
             parCn.Open()
         End If
 
-        myDA.Fill(dt)
-
-        If (blnNeedClose) Then
-            myDA.SelectCommand.Cancel()
-            CloseCn(parCn)
-        End If
+        Try
+            myDA.Fill(dt)
+        Finally
+            If (blnNeedClose) Then
+                myDA.SelectCommand.Cancel()
+                CloseCn(parCn)
+            End If
+        End Try
 
         Return dt
     End Function
@@ -350,14 +352,16 @@ Public Class DBSQLiteTool
 
         ' ExecuteScalar gives the first column of the first row. It gives Nothing when there is no
         ' row and DBNull when that value is null.
-        Dim obj As Object = myCmd.ExecuteScalar
-
-
-        If (blnNeedClose) Then
-            myCmd.Cancel()
-            myCmd.Dispose()
-            CloseCn(parCn)
-        End If
+        Dim obj As Object
+        Try
+            obj = myCmd.ExecuteScalar
+        Finally
+            If (blnNeedClose) Then
+                myCmd.Cancel()
+                myCmd.Dispose()
+                CloseCn(parCn)
+            End If
+        End Try
 
         Return obj
 
@@ -437,13 +441,16 @@ Public Class DBSQLiteTool
         End Try
 
         ' ExecuteNonQuery returns the number of affected rows.
-        Dim obj As Object = myCmd.ExecuteNonQuery
-
-        If blnNeedClose Then
-            myCmd.Cancel()
-            CloseCn(parCn)
-            myCmd.Dispose()
-        End If
+        Dim obj As Object
+        Try
+            obj = myCmd.ExecuteNonQuery
+        Finally
+            If blnNeedClose Then
+                myCmd.Cancel()
+                CloseCn(parCn)
+                myCmd.Dispose()
+            End If
+        End Try
 
         Return CInt(obj)
 
@@ -549,7 +556,7 @@ Public Class DBSQLiteTool
 
         ' The command's own connection is reused before a new one is made. True means a new
         ' connection was created, and the caller should close it.
-        If (parCn Is Nothing) Then
+        If (parCn Is Nothing AndAlso parCm IsNot Nothing) Then
             parCn = parCm.Connection
         End If
         If parCn Is Nothing Then
@@ -783,6 +790,7 @@ Public Class DBSQLiteTool
                                         , Optional ByRef parTrans As SQLiteTransaction = Nothing _
                                         ) As String
         '' 設定交易開始(依參數包括 Tran 方式、資料庫連線)
+        Dim blnNewCn As Boolean = parCn Is Nothing
         Dim blnNeedClose As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim strSql As String
@@ -848,8 +856,10 @@ Public Class DBSQLiteTool
 
             If (blnNeedClose) Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
     End Function
@@ -865,6 +875,7 @@ Public Class DBSQLiteTool
                                             , Optional ByRef parCn As SQLiteConnection = Nothing _
                                             , Optional ByRef parTrans As SQLiteTransaction = Nothing _
                                             ) As String
+        Dim blnNewCn As Boolean = parCn Is Nothing
         Dim blnNeedClose As Boolean = CheckConnection(parCm, parTrans, parCn)
         Dim strSql As String
         Dim strFldList As String = ""
@@ -909,8 +920,10 @@ Public Class DBSQLiteTool
 
             If (blnNeedClose) Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
 
@@ -927,6 +940,7 @@ Public Class DBSQLiteTool
                                              , Optional ByRef parCn As SQLiteConnection = Nothing _
                                              , Optional ByRef parTrans As SQLiteTransaction = Nothing _
                                              ) As String
+        Dim blnNewCn As Boolean = parCn Is Nothing
         Dim blnNeedClose As Boolean = CheckConnection(parCm, parTrans, parCn)
         Dim strSql As String
         Dim strWhereCond As String = ""
@@ -980,8 +994,10 @@ Public Class DBSQLiteTool
 
             If (blnNeedClose) Then
                 parCm.Dispose()
-                parCn.Close()
-                parCn.Dispose()
+                If blnNewCn Then
+                    parCn.Close()
+                    parCn.Dispose()
+                End If
             End If
         End Try
     End Function

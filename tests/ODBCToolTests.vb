@@ -79,6 +79,15 @@ Public Class ODBCToolTests
         Assert.Throws(Of OdbcException)(Function() DBODBCTool.InsertData("People", Person(1, "Again")))
         Assert.Equal("Y", DBODBCTool.DeleteData("People", Params(DBODBCTool.GetParameter("Name", "ignored", "VarChar"), DBODBCTool.GetParameter("OldID", 1, "Int"))))
         Assert.Equal("Bob", DBODBCTool.GetDBVal("Select Group_Concat(Name) From People"))
+
+        ' On the caller's connection without a transaction: committed, and the connection stays open.
+        Dim cn As OdbcConnection = DBODBCTool.NewCn()
+        DBODBCTool.InsertData("People", Person(3, "Cy"), Nothing, cn)
+        DBODBCTool.UpdateData("People", Params(DBODBCTool.GetParameter("Name", "Cyd", "VarChar"), DBODBCTool.GetParameter("OldID", 3, "Int")), Nothing, cn)
+        DBODBCTool.DeleteData("People", Params(DBODBCTool.GetParameter("OldID", 2, "Int")), Nothing, cn)
+        Assert.Equal(ConnectionState.Open, cn.State)
+        Assert.Equal("Cyd", DBODBCTool.GetDBVal("Select Group_Concat(Name) From People", cn))
+        DBODBCTool.CloseCn(cn)
     End Sub
 
     <Fact>
@@ -107,6 +116,7 @@ Public Class ODBCToolTests
         Assert.Equal(DBNull.Value, DBODBCTool.GetParameter("Age", "", OdbcType.Int).Value)
         Assert.Equal(" ", DBODBCTool.GetParamVal(" ", OdbcType.VarChar))
         Assert.Equal("", DBODBCTool.GetParamVal("", Nothing))
+        Assert.Equal("", DBODBCTool.GetParameter("Note", "", "unknown").Value)
         Assert.Equal(2, DBODBCTool.GetParamDataLength("NVarChar", "  ab "))
         Assert.Equal(-1, DBODBCTool.GetParamDataLength("Int", 5))
         Assert.Equal(3, DBODBCTool.GetParamDataLength(OdbcType.VarChar, "abc"))
@@ -130,5 +140,13 @@ Public Class ODBCToolTests
         trans.Rollback()
         Assert.True(DBODBCTool.CloseCn(cn, trans, cm))
         Assert.Equal(0, CInt(DBODBCTool.GetDBVal("Select Count(*) From People")))
+
+        ' A command alone, or with a closed connection: the connection is opened for the transaction begun here.
+        For Each given As OdbcConnection In {Nothing, DBODBCTool.NewCn()}
+            Dim cn5 As OdbcConnection = given, trans5 As OdbcTransaction = Nothing, cm5 As New OdbcCommand("Select Count(*) From People")
+            Assert.False(DBODBCTool.CheckConnection(cn5, trans5, cm5))
+            Assert.Equal(0, CInt(cm5.ExecuteScalar()))
+            Assert.True(DBODBCTool.CloseCn(cn5, trans5, cm5))
+        Next
     End Sub
 End Class

@@ -68,6 +68,16 @@ Public Class SQLiteToolTests
         Assert.Throws(Of SQLiteException)(Function() DBSQLiteTool.InsertData("People", Person(1, "Again")))
         Assert.Equal("Y", DBSQLiteTool.DeleteData("People", Params(DBSQLiteTool.GetSQLiteParameter("OldID", 1, "Int"))))
         Assert.Equal(0L, DBSQLiteTool.GetDBVal("Select Count(*) From People"))
+
+        ' On the caller's connection without a transaction: committed, and the connection stays open.
+        Dim cn As SQLiteConnection = DBSQLiteTool.NewCn()
+        DBSQLiteTool.InsertData("People", Person(2, "Bob"), Nothing, cn)
+        DBSQLiteTool.UpdateData("People", Params(DBSQLiteTool.GetSQLiteParameter("Name", "Bo", "NVarChar"), DBSQLiteTool.GetSQLiteParameter("OldID", 2, "Int")), Nothing, cn)
+        Assert.Equal(ConnectionState.Open, cn.State)
+        Assert.Equal("Bo", DBSQLiteTool.GetDBVal("Select Name From People", Nothing, cn))
+        DBSQLiteTool.DeleteData("People", Params(DBSQLiteTool.GetSQLiteParameter("OldID", 2, "Int")), Nothing, cn)
+        Assert.Equal(0L, DBSQLiteTool.GetDBVal("Select Count(*) From People", Nothing, cn))
+        DBSQLiteTool.CloseCn(cn)
     End Sub
 
     <Fact>
@@ -155,5 +165,12 @@ Public Class SQLiteToolTests
         trans.Rollback()
         cn.Close()
         Assert.Equal(0L, DBSQLiteTool.GetDBVal("Select Count(*) From People"))
+
+        Dim cm3 As SQLiteCommand = Nothing, cn3 As SQLiteConnection = Nothing
+        Assert.True(DBSQLiteTool.CheckConnection(cm3, cn3))
+        Assert.Same(cn3, cm3.Connection)
+        cm3.CommandText = "Select Count(*) From People"
+        Assert.Equal(0L, cm3.ExecuteScalar())
+        DBSQLiteTool.CloseCn(cn3)
     End Sub
 End Class
