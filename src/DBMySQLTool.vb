@@ -102,13 +102,16 @@ Public Class DBMySQLTool
                 End Try
 
                 dt = New DataTable
-                .Fill(dt)
+                Try
+                    .Fill(dt)
+                Finally
+                    If MyIsNeedCloseCn Then
+                        CloseCn(parMySQLCm.Connection)
+                    End If
+                End Try
 
             End With
         End With
-        If MyIsNeedCloseCn Then
-            CloseCn(parMySQLCm.Connection)
-        End If
         Return dt
     End Function
 
@@ -138,13 +141,16 @@ Public Class DBMySQLTool
         Catch ex As Exception
 
         End Try
-        Dim val As Object = cm.ExecuteScalar()
-
-        ' The command is disposed only when this call owned the connection.
-        If MyIsNeedCloseCn Then
-            CloseCn(parCn)
-            cm.Dispose()
-        End If
+        Dim val As Object
+        Try
+            val = cm.ExecuteScalar()
+        Finally
+            ' The command is disposed only when this call owned the connection.
+            If MyIsNeedCloseCn Then
+                CloseCn(parCn)
+                cm.Dispose()
+            End If
+        End Try
         Return val
 
     End Function
@@ -171,14 +177,17 @@ Public Class DBMySQLTool
             Catch ex As Exception
 
             End Try
-            Dim val As Object = .ExecuteScalar()
-
-            If MyIsNeedCloseCn Then
-                ' Passing the property ByRef copies the Nothing back, so the command ends with
-                ' no connection.
-                CloseCn(.Connection)
-                .Dispose()
-            End If
+            Dim val As Object
+            Try
+                val = .ExecuteScalar()
+            Finally
+                If MyIsNeedCloseCn Then
+                    ' Passing the property ByRef copies the Nothing back, so the command ends with
+                    ' no connection.
+                    CloseCn(.Connection)
+                    .Dispose()
+                End If
+            End Try
             Return val
         End With
     End Function
@@ -205,12 +214,15 @@ Public Class DBMySQLTool
         Catch ex As Exception
 
         End Try
-        Dim val As Object = cm.ExecuteNonQuery()
-
-        If MyIsNeedCloseCn Then
-            CloseCn(parCn)
-            cm.Dispose()
-        End If
+        Dim val As Object
+        Try
+            val = cm.ExecuteNonQuery()
+        Finally
+            If MyIsNeedCloseCn Then
+                CloseCn(parCn)
+                cm.Dispose()
+            End If
+        End Try
         Return CInt(val)
 
     End Function
@@ -236,12 +248,15 @@ Public Class DBMySQLTool
             Catch ex As Exception
 
             End Try
-            Dim val As Object = .ExecuteNonQuery()
-
-            If MyIsNeedCloseCn Then
-                CloseCn(.Connection)
-                .Dispose()
-            End If
+            Dim val As Object
+            Try
+                val = .ExecuteNonQuery()
+            Finally
+                If MyIsNeedCloseCn Then
+                    CloseCn(.Connection)
+                    .Dispose()
+                End If
+            End Try
             Return CInt(val)
         End With
     End Function

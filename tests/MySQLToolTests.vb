@@ -50,6 +50,20 @@ Public Class MySQLToolTests
     End Sub
 
     <Fact>
+    Public Sub FailedQueriesCloseTheConnectionTheyMade()
+        Dim cn As MySqlConnection = Nothing
+        Assert.Throws(Of MySqlException)(Function() DBMySQLTool.GetDbVal("Select Nope From People", Nothing, cn))
+        Assert.Null(cn)
+        Assert.Throws(Of MySqlException)(Function() DBMySQLTool.GetDBExec("Update People Set Nope = 1", Nothing, cn))
+        Assert.Null(cn)
+        For Each run As Func(Of MySqlCommand, Object) In {Function(c) DBMySQLTool.GetDBTable(c), Function(c) DBMySQLTool.GetDbVal(c), Function(c) DBMySQLTool.GetDBExec(c)}
+            Dim cm As New MySqlCommand("Select Nope From People")
+            Assert.Throws(Of MySqlException)(Function() run(cm))
+            Assert.Null(cm.Connection)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub CheckConnectionBeginsTransactionOnlyWhenGivenNeither()
         Dim cm As MySqlCommand = Nothing, trans As MySqlTransaction = Nothing, cn As MySqlConnection = Nothing
         Assert.True(DBMySQLTool.CheckConnection(cm, trans, cn, Person(1, "Ann"), "Insert Into People (ID, Name) Values (@parID, @parName)"))
