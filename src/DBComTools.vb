@@ -259,11 +259,13 @@ Public Class DBComTools
                 parCn.Open()
             End If
 
-            .Fill(vObjDt)
+            Try
+                .Fill(vObjDt)
+            Finally
+                If vIsNewCn Then CloseCn(parCn)
+            End Try
 
         End With
-
-        If vIsNewCn Then CloseCn(parCn)
 
         Return vObjDt
 
@@ -305,13 +307,15 @@ Public Class DBComTools
                 Catch ex As Exception
 
                 End Try
-                .Fill(vDt)
+                Try
+                    .Fill(vDt)
+                Finally
+                    If vIsNewCn Then CloseCn(parCm.Connection)
+                End Try
 
             End With
 
         End With
-
-        If vIsNewCn Then CloseCn(parCm.Connection)
 
         Return vDt
     End Function
@@ -364,11 +368,14 @@ Public Class DBComTools
                 parCn.Open()
             End If
 
-            .Fill(vObjDt)
+            Try
+                .Fill(vObjDt)
+            Finally
+                If vIsNewCn Then CloseCn(parCn)
+            End Try
 
         End With
 
-        If vIsNewCn Then CloseCn(parCn)
         ' The row is still readable after the connection closes because it lives in the filled
         ' DataTable.
         If (vObjDt.Rows.Count > 0) Then
@@ -410,13 +417,15 @@ Public Class DBComTools
                 Catch ex As Exception
 
                 End Try
-                .Fill(vDt)
+                Try
+                    .Fill(vDt)
+                Finally
+                    If vIsNewCn Then CloseCn(parCm.Connection)
+                End Try
 
             End With
 
         End With
-
-        If vIsNewCn Then CloseCn(parCm.Connection)
         If (vDt.Rows.Count > 0) Then
             Return vDt.Rows(0)
         Else
@@ -472,12 +481,15 @@ Public Class DBComTools
 
         End Try
 
-        Dim vCrObj As Object = vObjCm.ExecuteScalar()
-
-        If vIsNewCn Then
-            CloseCn(parCn)
-            vObjCm.Dispose()
-        End If
+        Dim vCrObj As Object
+        Try
+            vCrObj = vObjCm.ExecuteScalar()
+        Finally
+            If vIsNewCn Then
+                CloseCn(parCn)
+                vObjCm.Dispose()
+            End If
+        End Try
 
         Return vCrObj
 
@@ -511,16 +523,16 @@ Public Class DBComTools
 
             End Try
 
-            vCrObj = .ExecuteScalar()
-
+            Try
+                vCrObj = .ExecuteScalar()
+            Finally
+                If vIsNewCn Then
+                    CloseCn(parCm.Connection)
+                    parCm.Dispose()
+                End If
+            End Try
 
         End With
-
-
-        If vIsNewCn Then
-            CloseCn(parCm.Connection)
-            parCm.Dispose()
-        End If
 
         Return vCrObj
     End Function
@@ -570,13 +582,14 @@ Public Class DBComTools
 
         End Try
 
-        vCrObj = vObjCm.ExecuteNonQuery()
-
-
-        If vIsNewCn Then
-            CloseCn(parCn)
-            vObjCm.Dispose()
-        End If
+        Try
+            vCrObj = vObjCm.ExecuteNonQuery()
+        Finally
+            If vIsNewCn Then
+                CloseCn(parCn)
+                vObjCm.Dispose()
+            End If
+        End Try
 
         Return CInt(vCrObj)
     End Function
@@ -607,15 +620,16 @@ Public Class DBComTools
 
             End Try
 
-            vCrObj = .ExecuteNonQuery()
+            Try
+                vCrObj = .ExecuteNonQuery()
+            Finally
+                If vIsNewCn Then
+                    CloseCn(parCm.Connection)
+                    parCm.Dispose()
+                End If
+            End Try
 
         End With
-
-
-        If vIsNewCn Then
-            CloseCn(parCm.Connection)
-            parCm.Dispose()
-        End If
 
         Return CInt(vCrObj)
     End Function

@@ -117,6 +117,34 @@ Public Class ComToolsMySqlTests
         Assert.Throws(Of MySqlException)(Function() DBComTools.InsertData("People", MySQLToolTests.Person(1, "Again")))
         Assert.Equal("Y", DBComTools.DeleteData("People", Params(New MySqlParameter("@parOldID", 1))))
         Assert.Equal(0L, DBComTools.GetDBVal("Select Count(*) From People"))
+
+        ' On the caller's connection without a transaction: committed, and the connection stays open.
+        Dim cn As DbConnection = DBComTools.NewCn()
+        DBComTools.InsertData("People", MySQLToolTests.Person(2, "Bob"), Nothing, cn)
+        DBComTools.UpdateData("People", Params(New MySqlParameter("@parName", "Bo"), New MySqlParameter("@parOldID", 2)), Nothing, cn)
+        Assert.Equal(ConnectionState.Open, cn.State)
+        Assert.Equal("Bo", DBComTools.GetDBVal("Select Name From People", Nothing, cn))
+        DBComTools.DeleteData("People", Params(New MySqlParameter("@parOldID", 2)), Nothing, cn)
+        Assert.Equal(0L, DBComTools.GetDBVal("Select Count(*) From People", Nothing, cn))
+        DBComTools.CloseCn(cn)
+    End Sub
+
+    <Fact>
+    Public Sub FailedQueriesCloseTheConnectionTheyMade()
+        Dim cn As DbConnection = Nothing
+        Assert.Throws(Of MySqlException)(Function() DBComTools.GetDBTable("Select Nope From People", Nothing, cn))
+        Assert.Null(cn)
+        Assert.Throws(Of MySqlException)(Function() DBComTools.GetDBRow("Select Nope From People", Nothing, cn))
+        Assert.Null(cn)
+        Assert.Throws(Of MySqlException)(Function() DBComTools.GetDBVal("Select Nope From People", Nothing, cn))
+        Assert.Null(cn)
+        Assert.Throws(Of MySqlException)(Function() DBComTools.GetDBExec("Update People Set Nope = 1", Nothing, cn))
+        Assert.Null(cn)
+        For Each run As Func(Of DbCommand, Object) In {Function(c) DBComTools.GetDBTable(c), Function(c) DBComTools.GetDBRow(c), Function(c) DBComTools.GetDBVal(c), Function(c) DBComTools.GetDBExecNonQuery(c)}
+            Dim cm As DbCommand = New MySqlCommand("Select Nope From People")
+            Assert.Throws(Of MySqlException)(Function() run(cm))
+            Assert.Null(cm.Connection)
+        Next
     End Sub
 
     <Fact>
