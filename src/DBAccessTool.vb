@@ -144,11 +144,14 @@ Public Class DBAccessTool
                 .SelectCommand = parOleCm
                 .SelectCommand.Transaction = parOleCm.Transaction
                 rc = New DataTable
-                .Fill(rc)
+                Try
+                    .Fill(rc)
+                Finally
+                    If blnNew Then
+                        CloseCn(parOleCm.Connection)
+                    End If
+                End Try
             End With
-            If blnNew Then
-                CloseCn(parOleCm.Connection)
-            End If
         End With
         Return rc
     End Function
@@ -178,12 +181,15 @@ Public Class DBAccessTool
             Next
         End If
 
-        Dim rc As Object = oleCm.ExecuteScalar
-
-        If blnNew Then
-            CloseCn(parCn)
-            oleCm.Dispose()
-        End If
+        Dim rc As Object
+        Try
+            rc = oleCm.ExecuteScalar
+        Finally
+            If blnNew Then
+                CloseCn(parCn)
+                oleCm.Dispose()
+            End If
+        End Try
         Return rc
     End Function
     Public Shared Function GetDbVal(ByVal parOleCm As OleDbCommand) As Object
@@ -198,13 +204,17 @@ Public Class DBAccessTool
             If Not .Connection.State = ConnectionState.Open Then
                 .Connection.Open()
             End If
-            Dim rc As Object = .ExecuteScalar
-            ' When the connection was created here, the caller's command is disposed together
-            ' with it, so that command must not be reused afterwards.
-            If blnNew Then
-                CloseCn(parOleCm.Connection)
-                parOleCm.Dispose()
-            End If
+            Dim rc As Object
+            Try
+                rc = .ExecuteScalar
+            Finally
+                ' When the connection was created here, the caller's command is disposed together
+                ' with it, so that command must not be reused afterwards.
+                If blnNew Then
+                    CloseCn(parOleCm.Connection)
+                    parOleCm.Dispose()
+                End If
+            End Try
             Return rc
         End With
     End Function

@@ -72,10 +72,13 @@ Public Class DBExcelTool
 
             ' Opening here keeps the connection open after Fill. Fill would otherwise open a
             ' closed connection and close it again.
-            If parCn.State = ConnectionState.Closed Then parCn.Open()
-            .Fill(myTable)
+            Try
+                If parCn.State = ConnectionState.Closed Then parCn.Open()
+                .Fill(myTable)
+            Finally
+                If myCnOpenFlag Then Call CloseCn(parCn)
+            End Try
         End With
-        If myCnOpenFlag Then Call CloseCn(parCn)
 
         Return myTable
     End Function
@@ -104,13 +107,15 @@ Public Class DBExcelTool
 
             Call DBBaseTool.WriteToFile(.SelectCommand.CommandText, parOleCm)
 
-            .Fill(myTable)
-
-            With parOleCm
-                ' Passing the property ByRef writes Nothing back into Connection. The next
-                ' call with this command builds a new connection.
-                If myCnOpenFlag Then Call CloseCn(.Connection)
-            End With
+            Try
+                .Fill(myTable)
+            Finally
+                With parOleCm
+                    ' Passing the property ByRef writes Nothing back into Connection. The next
+                    ' call with this command builds a new connection.
+                    If myCnOpenFlag Then Call CloseCn(.Connection)
+                End With
+            End Try
             Return myTable
         End With
     End Function
@@ -141,14 +146,16 @@ Public Class DBExcelTool
         Call DBBaseTool.WriteToFile(GetDBValCm.CommandText, GetDBValCm)
         ' Returns the first column of the first row. The result is Nothing when there are no
         ' rows and DBNull when the value is null.
-        GetDBVal = GetDBValCm.ExecuteScalar
-
-        ' The command is disposed only together with a connection created here. With a
-        ' caller's connection it is left for garbage collection.
-        If myCnOpenFlag Then
-            Call CloseCn(parCn)
-            GetDBValCm.Dispose()
-        End If
+        Try
+            GetDBVal = GetDBValCm.ExecuteScalar
+        Finally
+            ' The command is disposed only together with a connection created here. With a
+            ' caller's connection it is left for garbage collection.
+            If myCnOpenFlag Then
+                Call CloseCn(parCn)
+                GetDBValCm.Dispose()
+            End If
+        End Try
     End Function
     '--------------------------------------------------------------------------
     Public Shared Function GetDBVal(parOleCm As OleDb.OleDbCommand,
@@ -165,16 +172,18 @@ Public Class DBExcelTool
                 .Connection.Open()
             End If
             Call DBBaseTool.WriteToFile(.CommandText, parOleCm)
-            GetDBVal = .ExecuteScalar
+            Try
+                GetDBVal = .ExecuteScalar
+            Finally
+                If myCnOpenFlag Then
+                    ' Connection is written back as Nothing through the ByRef property.
+                    Call CloseCn(.Connection)
 
-            If myCnOpenFlag Then
-                ' Connection is written back as Nothing through the ByRef property.
-                Call CloseCn(.Connection)
-
-                ' The caller's own command is disposed whenever its connection was created
-                ' here, so it must not be reused.
-                parOleCm.Dispose()
-            End If
+                    ' The caller's own command is disposed whenever its connection was created
+                    ' here, so it must not be reused.
+                    parOleCm.Dispose()
+                End If
+            End Try
         End With
     End Function
 #End Region
@@ -204,12 +213,14 @@ Public Class DBExcelTool
         Call DBBaseTool.WriteToFile(GetDBValCm.CommandText, GetDBValCm)
         ' Gives the number of rows changed by INSERT, UPDATE or DELETE, and -1 for other
         ' statements.
-        GetDBExec = GetDBValCm.ExecuteNonQuery
-
-        If myCnOpenFlag Then
-            Call CloseCn(parCn)
-            GetDBValCm.Dispose()
-        End If
+        Try
+            GetDBExec = GetDBValCm.ExecuteNonQuery
+        Finally
+            If myCnOpenFlag Then
+                Call CloseCn(parCn)
+                GetDBValCm.Dispose()
+            End If
+        End Try
     End Function
     '--------------------------------------------------------------------------
     Public Shared Function GetDBExec(parOleCm As OleDb.OleDbCommand,
@@ -226,15 +237,17 @@ Public Class DBExcelTool
                 .Connection.Open()
             End If
             Call DBBaseTool.WriteToFile(.CommandText, parOleCm)
-            GetDBExec = .ExecuteNonQuery
+            Try
+                GetDBExec = .ExecuteNonQuery
+            Finally
+                If myCnOpenFlag Then
+                    Call CloseCn(.Connection)
 
-            If myCnOpenFlag Then
-                Call CloseCn(.Connection)
-
-                ' The caller's command is disposed whenever this method created its
-                ' connection.
-                parOleCm.Dispose()
-            End If
+                    ' The caller's command is disposed whenever this method created its
+                    ' connection.
+                    parOleCm.Dispose()
+                End If
+            End Try
         End With
     End Function
 #End Region
@@ -300,7 +313,7 @@ Public Class DBExcelTool
         End If
     End Function
     '--------------------------------------------------------------------------
-    Public Shared Function CheckConnection(parOleCm As OleDb.OleDbCommand, parOleCn As OleDb.OleDbConnection, parOleTrans As OleDb.OleDbTransaction,
+    Public Shared Function CheckConnection(ByRef parOleCm As OleDb.OleDbCommand, ByRef parOleCn As OleDb.OleDbConnection, ByRef parOleTrans As OleDb.OleDbTransaction,
                               Optional parFilePath As String = Nothing, Optional parFirstRowAsCaption As String = "Yes") As Boolean
         CheckConnection = False
         If parOleCm Is Nothing Then
@@ -331,7 +344,7 @@ Public Class DBExcelTool
         End If
     End Function
     '--------------------------------------------------------------------------
-    Public Shared Function CheckConnection(parOleCm As OleDb.OleDbCommand, parOleCn As OleDb.OleDbConnection, parOleTrans As OleDb.OleDbTransaction, parObjParams As DBBaseTool.ParameterCollection,
+    Public Shared Function CheckConnection(ByRef parOleCm As OleDb.OleDbCommand, ByRef parOleCn As OleDb.OleDbConnection, ByRef parOleTrans As OleDb.OleDbTransaction, parObjParams As DBBaseTool.ParameterCollection,
                                                   Optional parSqlTxt As String = Nothing,
                                       Optional parFilePath As String = Nothing, Optional parFirstRowAsCaption As String = "Yes") As Boolean
         CheckConnection = False
@@ -374,7 +387,7 @@ Public Class DBExcelTool
         End If
     End Function
     '--------------------------------------------------------------------------
-    Public Shared Function CheckConnection(parOleCm As OleDb.OleDbCommand, parOleCn As OleDb.OleDbConnection, parOleTrans As OleDb.OleDbTransaction, parameters As IDataParameter(),
+    Public Shared Function CheckConnection(ByRef parOleCm As OleDb.OleDbCommand, ByRef parOleCn As OleDb.OleDbConnection, ByRef parOleTrans As OleDb.OleDbTransaction, parameters As IDataParameter(),
                                                   Optional parSqlTxt As String = Nothing,
                                       Optional parFilePath As String = Nothing, Optional parFirstRowAsCaption As String = "Yes") As Boolean
         CheckConnection = False

@@ -121,15 +121,17 @@ Public Class DBOLETool
             End Try
 
             tmpDT = New DataTable
-            .Fill(tmpDT)
+            Try
+                .Fill(tmpDT)
+            Finally
+                If mustClose Then
+                    parOleCm.Cancel()
+                    With parOleCm
+                        CloseCn(.Connection)
+                    End With
+                End If
+            End Try
         End With
-
-        If mustClose Then
-            parOleCm.Cancel()
-            With parOleCm
-                CloseCn(.Connection)
-            End With
-        End If
 
         Return tmpDT
     End Function
@@ -168,11 +170,15 @@ Public Class DBOLETool
 
         ' ExecuteScalar returns the first column of the first row. It gives Nothing when there are
         ' no rows and DBNull when that cell is null.
-        Dim retVal As Object = tmpOleCm.ExecuteScalar
-        If mustClose Then
-            CloseCn(parOleCn)
-            tmpOleCm.Dispose()
-        End If
+        Dim retVal As Object
+        Try
+            retVal = tmpOleCm.ExecuteScalar
+        Finally
+            If mustClose Then
+                CloseCn(parOleCn)
+                tmpOleCm.Dispose()
+            End If
+        End Try
 
         Return retVal
     End Function
@@ -199,13 +205,17 @@ Public Class DBOLETool
         Catch ex As Exception
         End Try
 
-        Dim retVal As Object = parOleCm.ExecuteScalar
-        If mustClose Then
-            With parOleCm
-                CloseCn(.Connection)
-                .Dispose()
-            End With
-        End If
+        Dim retVal As Object
+        Try
+            retVal = parOleCm.ExecuteScalar
+        Finally
+            If mustClose Then
+                With parOleCm
+                    CloseCn(.Connection)
+                    .Dispose()
+                End With
+            End If
+        End Try
 
         Return retVal
     End Function
@@ -237,12 +247,15 @@ Public Class DBOLETool
         End Try
 
         ' The affected-row count from ExecuteNonQuery is returned boxed as Object.
-        Dim Result As Object = cmd.ExecuteNonQuery()
-
-        If mustClose Then
-            DBOLETool.CloseCn(parOleCn)
-            cmd.Dispose()
-        End If
+        Dim Result As Object
+        Try
+            Result = cmd.ExecuteNonQuery()
+        Finally
+            If mustClose Then
+                DBOLETool.CloseCn(parOleCn)
+                cmd.Dispose()
+            End If
+        End Try
 
         Return Result
     End Function
@@ -740,35 +753,39 @@ Public Class DBOLETool
         End Select
     End Function
 
+    ''' <summary>
+    ''' The SqlDbType for a DbType name, matched case-insensitively; an unknown name gives BigInt.
+    ''' A DbType that SQL Server has no type for gives the nearest type that holds its values.
+    ''' </summary>
     Public Shared Function GetDbDataType(ByVal parOleDbDataType As String) As SqlDbType
         Select Case LCase(parOleDbDataType)
-            Case LCase("AnsiString") : Return SqlDbType.BigInt
-            Case LCase("Binary") : Return SqlDbType.Binary
-            Case LCase("Byte") : Return SqlDbType.Bit
-            Case LCase("Boolean") : Return SqlDbType.Char
-            Case LCase("Currency") : Return SqlDbType.DateTime
-            Case LCase("Date") : Return SqlDbType.Decimal
-            Case LCase("DateTime") : Return SqlDbType.Float
-            Case LCase("Decimal") : Return SqlDbType.Image
-            Case LCase("Double") : Return SqlDbType.Int
-            Case LCase("Guid") : Return SqlDbType.Money
-            Case LCase("Int16") : Return SqlDbType.NChar
-            Case LCase("Int32") : Return SqlDbType.NText
-            Case LCase("Int64") : Return SqlDbType.NVarChar
-            Case LCase("Object") : Return SqlDbType.Real
-            Case LCase("SByte") : Return SqlDbType.UniqueIdentifier
-            Case LCase("Single") : Return SqlDbType.SmallDateTime
-            Case LCase("String") : Return SqlDbType.SmallInt
-            Case LCase("Time") : Return SqlDbType.SmallMoney
-            Case LCase("UInt16") : Return SqlDbType.Text
-            Case LCase("UInt32") : Return SqlDbType.Timestamp
-            Case LCase("UInt64") : Return SqlDbType.TinyInt
-            Case LCase("VarNumeric") : Return SqlDbType.VarBinary
-            Case LCase("AnsiStringFixedLength") : Return SqlDbType.VarChar
-            Case LCase("StringFixedLength") : Return SqlDbType.Variant
+            Case LCase("AnsiString") : Return SqlDbType.VarChar
+            Case LCase("Binary") : Return SqlDbType.VarBinary
+            Case LCase("Byte") : Return SqlDbType.TinyInt
+            Case LCase("Boolean") : Return SqlDbType.Bit
+            Case LCase("Currency") : Return SqlDbType.Money
+            Case LCase("Date") : Return SqlDbType.Date
+            Case LCase("DateTime") : Return SqlDbType.DateTime
+            Case LCase("Decimal") : Return SqlDbType.Decimal
+            Case LCase("Double") : Return SqlDbType.Float
+            Case LCase("Guid") : Return SqlDbType.UniqueIdentifier
+            Case LCase("Int16") : Return SqlDbType.SmallInt
+            Case LCase("Int32") : Return SqlDbType.Int
+            Case LCase("Int64") : Return SqlDbType.BigInt
+            Case LCase("Object") : Return SqlDbType.Variant
+            Case LCase("SByte") : Return SqlDbType.SmallInt
+            Case LCase("Single") : Return SqlDbType.Real
+            Case LCase("String") : Return SqlDbType.NVarChar
+            Case LCase("Time") : Return SqlDbType.Time
+            Case LCase("UInt16") : Return SqlDbType.Int
+            Case LCase("UInt32") : Return SqlDbType.BigInt
+            Case LCase("UInt64") : Return SqlDbType.Decimal
+            Case LCase("VarNumeric") : Return SqlDbType.Decimal
+            Case LCase("AnsiStringFixedLength") : Return SqlDbType.Char
+            Case LCase("StringFixedLength") : Return SqlDbType.NChar
             Case LCase("Xml") : Return SqlDbType.Xml
-            Case LCase("DateTime2") : Return DbType.DateTime2
-            Case LCase("DateTimeOffset") : Return DbType.DateTimeOffset
+            Case LCase("DateTime2") : Return SqlDbType.DateTime2
+            Case LCase("DateTimeOffset") : Return SqlDbType.DateTimeOffset
             Case Else : Return SqlDbType.BigInt
         End Select
     End Function
@@ -804,7 +821,7 @@ Public Class DBOLETool
     End Function
     Public Shared Function GetOleParamDataLength(ByVal parDataType As SqlDbType, ByVal parDataVal As Object) As Integer
         Select Case parDataType
-            Case OleDb.OleDbType.Char, OleDb.OleDbType.Guid, OleDb.OleDbType.LongVarChar, OleDb.OleDbType.LongVarWChar, OleDb.OleDbType.VarChar, OleDb.OleDbType.VarWChar, OleDb.OleDbType.WChar
+            Case SqlDbType.Char, SqlDbType.UniqueIdentifier, SqlDbType.Text, SqlDbType.NText, SqlDbType.VarChar, SqlDbType.NVarChar, SqlDbType.NChar
                 Return Trim(parDataVal & "").Length
             Case Else : Return -1
         End Select

@@ -13,6 +13,10 @@ Public Class OLEToolTests
         Assert.Equal(2, DBOLETool.GetOleParamDataLength("VarChar", "  ab "))
         Assert.Equal(0, DBOLETool.GetOleParamDataLength("WChar", Nothing))
         Assert.Equal(-1, DBOLETool.GetOleParamDataLength("Integer", 5))
+        Assert.Equal(3, DBOLETool.GetOleParamDataLength(SqlDbType.NVarChar, "abc"))
+        Assert.Equal(-1, DBOLETool.GetOleParamDataLength(SqlDbType.Int, 5))
+        Assert.Equal({SqlDbType.VarChar, SqlDbType.NVarChar, SqlDbType.Bit, SqlDbType.Int, SqlDbType.DateTime2, SqlDbType.BigInt},
+                     {"AnsiString", "string", "Boolean", "Int32", "DateTime2", "unknown"}.Select(AddressOf DBOLETool.GetDbDataType).ToArray())
     End Sub
 
     <Fact>
