@@ -65,16 +65,18 @@ Public Class DBBaseTool
                 Try
                     sw = New StreamWriter(vSQLTxtPath, True)
                 Catch ex As Exception
-                    sw.Close()
-                    sw.Dispose()
+                    If sw IsNot Nothing Then
+                        sw.Close()
+                        sw.Dispose()
+                    End If
                     File.Delete(vSQLTxtPath)
                     sw = New StreamWriter(vSQLTxtPath, True)
                 End Try
 
                 sw.Write("--執行時間--  " & Date.Now.ToString)
                 sw.Write(vbCrLf)
-                sw.Write("--連線字串：" & parSqlCm.Connection.ConnectionString & vbCrLf)
                 If Not parSqlCm Is Nothing Then
+                    sw.Write("--連線字串：" & GetLogCnString(parSqlCm.Connection) & vbCrLf)
                     Dim vSQLText As String = parSqlCm.CommandText
                     If parSqlCm.Parameters.Count > 0 Then
                         Dim vSpLen As Integer
@@ -143,7 +145,7 @@ Public Class DBBaseTool
 
 
         Catch ex As Exception
-            sw.Close()
+            If sw IsNot Nothing Then sw.Close()
         End Try
 
     End Sub
@@ -168,8 +170,8 @@ Public Class DBBaseTool
                 sw = New StreamWriter(vSQLTxtPath, True)
                 sw.Write("--執行時間--  " & Date.Now.ToString)
                 sw.Write(vbCrLf)
-                sw.Write("--連線字串：" & parOleCm.Connection.ConnectionString & vbCrLf)
                 If Not parOleCm Is Nothing Then
+                    sw.Write("--連線字串：" & GetLogCnString(parOleCm.Connection) & vbCrLf)
                     Dim vSQLText As String = parOleCm.CommandText
                     If parOleCm.Parameters.Count > 0 Then
                         Dim vSpLen As Integer
@@ -211,6 +213,7 @@ Public Class DBBaseTool
             End If
 
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
             Throw ex
         End Try
 
@@ -235,8 +238,8 @@ Public Class DBBaseTool
                 sw = New StreamWriter(vSQLTxtPath, True)
                 sw.Write("--執行時間--  " & Date.Now.ToString)
                 sw.Write(vbCrLf)
-                sw.Write("--連線字串：" & parMySqlCm.Connection.ConnectionString & vbCrLf)
                 If parMySqlCm IsNot Nothing Then
+                    sw.Write("--連線字串：" & GetLogCnString(parMySqlCm.Connection) & vbCrLf)
                     Dim vSQLText As String = parMySqlCm.CommandText
                     If parMySqlCm.Parameters.Count > 0 Then
                         Dim vSpLen As Integer
@@ -277,6 +280,7 @@ Public Class DBBaseTool
             End If
 
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
             Throw ex
         End Try
 
@@ -300,8 +304,8 @@ Public Class DBBaseTool
                 sw = New StreamWriter(vSQLTxtPath, True)
                 sw.Write("--執行時間--  " & Date.Now.ToString)
                 sw.Write(vbCrLf)
-                sw.Write("--連線字串：" & parODBCCm.Connection.ConnectionString & vbCrLf)
                 If Not parODBCCm Is Nothing Then
+                    sw.Write("--連線字串：" & GetLogCnString(parODBCCm.Connection) & vbCrLf)
                     Dim vSQLText As String = parODBCCm.CommandText
                     If parODBCCm.Parameters.Count > 0 Then
                         Dim vSpLen As Integer
@@ -343,6 +347,7 @@ Public Class DBBaseTool
             End If
 
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
             Throw ex
         End Try
 
@@ -367,8 +372,8 @@ Public Class DBBaseTool
                 sw = New StreamWriter(vSQLTxtPath, True)
                 sw.Write("--執行時間--  " & Date.Now.ToString)
                 sw.Write(vbCrLf)
-                sw.Write("--連線字串：" & parCm.Connection.ConnectionString & vbCrLf)
                 If Not parCm Is Nothing Then
+                    sw.Write("--連線字串：" & GetLogCnString(parCm.Connection) & vbCrLf)
                     Dim vSQLText As String = parCm.CommandText
                     If parCm.Parameters.Count > 0 Then
                         Dim vSpLen As Integer
@@ -411,10 +416,20 @@ Public Class DBBaseTool
             End If
 
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
             Throw ex
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' The connection string as the log shows it, each Password or Pwd value written as ***; empty
+    ''' for no connection.
+    ''' </summary>
+    Private Shared Function GetLogCnString(ByVal parCn As IDbConnection) As String
+        If parCn Is Nothing Then Return ""
+        Return Text.RegularExpressions.Regex.Replace(parCn.ConnectionString & "", "((?:^|;)\s*(?:password|pwd)\s*=)\s*('[^']*'|""[^""]*""|[^;]*)", "$1***", Text.RegularExpressions.RegexOptions.IgnoreCase)
+    End Function
 
     ''' <summary>
     ''' Returns an empty string when the SQLTxtFile setting is missing or cannot be resolved, and

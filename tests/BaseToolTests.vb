@@ -55,21 +55,29 @@ Public Class BaseToolTests
     <Fact>
     Public Sub SqlLogWritesOneEntryPerCommand()
         IO.File.Delete(LogPath)
-        Dim cm As New SqlCommand("Update T Set Name=@parName, Note=@parNote Where ID=@parOldID", New SqlConnection("Data Source=logged"))
+        Dim cm As New SqlCommand("Update T Set Name=@parName, Note=@parNote Where ID=@parOldID", New SqlConnection("Data Source=logged;Password=secret"))
         cm.Parameters.Add(DBSQLTool.GetSqlParameter("Name", "abc", SqlDbType.NVarChar))
         cm.Parameters.Add(DBSQLTool.GetSqlParameter("Note", DBNull.Value, SqlDbType.VarChar))
         cm.Parameters.Add(DBSQLTool.GetSqlParameter("OldID", 7, SqlDbType.Int))
         DBBaseTool.WriteToFile(cm.CommandText, cm)
         DBBaseTool.WriteToFile("plain text")
+        DBBaseTool.WriteToFile("no command", CType(Nothing, SqlCommand))
 
         Dim lines As String() = IO.File.ReadAllText(LogPath).Split({vbCrLf}, StringSplitOptions.None)
         Assert.StartsWith("--執行時間--  ", lines(0))
-        Assert.Equal({"--連線字串：Data Source=logged", "--參數個數：3",
+        Assert.Equal({"--連線字串：Data Source=logged;Password=***", "--參數個數：3",
                       "Declare @parName As NVarChar(6)", "Set @parName = 'abc'",
                       "Declare @parNote As VarChar(1)", "Set @parNote = Null ",
                       "Declare @parOldID As Int", "Set @parOldID = 7",
                       cm.CommandText, New String("-"c, 60), ""}, lines.Skip(1).Take(11).ToArray())
         Assert.StartsWith("--執行時間--  ", lines(12))
-        Assert.Equal({"plain text", New String("-"c, 60), "", ""}, lines.Skip(13).ToArray())
+        Assert.Equal({"plain text", New String("-"c, 60), ""}, lines.Skip(13).Take(3).ToArray())
+        Assert.Equal({"no command", New String("-"c, 60), "", ""}, lines.Skip(17).ToArray())
+
+        ' A log that another holds open is started anew.
+        Using held As New IO.FileStream(LogPath, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            DBBaseTool.WriteToFile("while held", cm)
+        End Using
+        Assert.EndsWith(vbCrLf & cm.CommandText & vbCrLf & New String("-"c, 60) & vbCrLf & vbCrLf, IO.File.ReadAllText(LogPath))
     End Sub
 End Class
