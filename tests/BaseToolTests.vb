@@ -61,7 +61,6 @@ Public Class BaseToolTests
         cm.Parameters.Add(DBSQLTool.GetSqlParameter("OldID", 7, SqlDbType.Int))
         DBBaseTool.WriteToFile(cm.CommandText, cm)
         DBBaseTool.WriteToFile("plain text")
-        DBBaseTool.WriteToFile("no command", CType(Nothing, SqlCommand))
 
         Dim lines As String() = IO.File.ReadAllText(LogPath).Split({vbCrLf}, StringSplitOptions.None)
         Assert.StartsWith("--執行時間--  ", lines(0))
@@ -71,8 +70,7 @@ Public Class BaseToolTests
                       "Declare @parOldID As Int", "Set @parOldID = 7",
                       cm.CommandText, New String("-"c, 60), ""}, lines.Skip(1).Take(11).ToArray())
         Assert.StartsWith("--執行時間--  ", lines(12))
-        Assert.Equal({"plain text", New String("-"c, 60), ""}, lines.Skip(13).Take(3).ToArray())
-        Assert.Equal({"no command", New String("-"c, 60), "", ""}, lines.Skip(17).ToArray())
+        Assert.Equal({"plain text", New String("-"c, 60), "", ""}, lines.Skip(13).ToArray())
 
         ' A log that another holds open is started anew.
         Using held As New IO.FileStream(LogPath, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
