@@ -176,9 +176,9 @@ Public Class SQLToolTests
         Assert.Equal(New Object() {5000000000L, -7, CShort(300), CByte(200), True, 2.5, 1.5, 12.34D, 9.99D, New Date(2024, 5, 6, 7, 8, 9), New Date(2024, 5, 6),
                                    "abc", "héllo", "xyz", "日本", "long", "長い", New Byte() {1, 2, 3}, g}, row.ItemArray)
 
-        DBSQLTool.InsertData("Typed", Params(DBSQLTool.GetSqlParameter("ID", 1, "BigInt"), DBSQLTool.GetSqlParameter("I", "", "Int"), DBSQLTool.GetSqlParameter("M", "", "Money"),
+        DBSQLTool.InsertData("Typed", Params(DBSQLTool.GetSqlParameter("ID", 1, "BigInt"), DBSQLTool.GetSqlParameter("I", "", "Int"), DBSQLTool.GetSqlParameter("M", "", "Money"), DBSQLTool.GetSqlParameter("F", "", "Float"),
                                              DBSQLTool.GetSqlParameter("NVC", DBNull.Value, "NVarChar"), DBSQLTool.GetSqlParameter("DT", DBNull.Value, "DateTime")))
-        row = DBSQLTool.GetDBRow("Select I, M, NVC, DT From Typed Where ID = 1")
+        row = DBSQLTool.GetDBRow("Select I, M, F, NVC, DT From Typed Where ID = 1")
         Assert.True(row.ItemArray.All(Function(v) IsDBNull(v)))
     End Sub
 
