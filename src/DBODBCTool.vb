@@ -1016,13 +1016,13 @@ Public Class DBODBCTool
 #Region "UpdateData相關函式"
 
     Public Shared Function UpdateData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As OdbcCommand = Nothing, Optional ByRef parCn As OdbcConnection = Nothing, Optional ByRef parTrans As OdbcTransaction = Nothing) As String
-        Dim tmpBln As Boolean
+        Dim blnNewTrans As Boolean
         ' A True result means this call began the transaction and owns it, so it must commit or
         ' roll back and then dispose the command and close the connection below. It is also True
         ' when the caller passed a connection but no command and no transaction; that connection
         ' stays open for the caller. On False the caller commits.
         Dim blnNewCn As Boolean = parCn Is Nothing
-        tmpBln = CheckConnection(parCn, parTrans, parCm)
+        blnNewTrans = CheckConnection(parCn, parTrans, parCm)
 
         Dim strAllFieldSetList As String
         Dim strAllFieldWhereSetList As String
@@ -1081,20 +1081,20 @@ Public Class DBODBCTool
             ' returns "Y".
             GetDBVal(parCm)
 
-            If tmpBln Then
+            If blnNewTrans Then
                 parTrans.Commit()
             End If
 
             Return "Y"
         Catch ex As Exception
-            If tmpBln Then
+            If blnNewTrans Then
                 parTrans.Rollback()
             End If
             Throw ex
         Finally
             ' Only resources this call created are released; a command, connection or transaction
             ' from the caller is left open for the caller.
-            If tmpBln Then
+            If blnNewTrans Then
                 parCm.Dispose()
                 If blnNewCn Then
                     parCn.Close()
@@ -1105,9 +1105,9 @@ Public Class DBODBCTool
     End Function
 
     Public Shared Function InsertData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As OdbcCommand = Nothing, Optional ByRef parCn As OdbcConnection = Nothing, Optional ByRef parTrans As OdbcTransaction = Nothing) As String
-        Dim tmpBln As Boolean
+        Dim blnNewTrans As Boolean
         Dim blnNewCn As Boolean = parCn Is Nothing
-        tmpBln = CheckConnection(parCn, parTrans, parCm)
+        blnNewTrans = CheckConnection(parCn, parTrans, parCm)
 
         Dim strAllFieldList As String
         Dim strAllParamList As String
@@ -1142,20 +1142,20 @@ Public Class DBODBCTool
         Try
             GetDBVal(parCm)
 
-            If tmpBln Then
+            If blnNewTrans Then
                 parTrans.Commit()
             End If
 
             Return "Y"
         Catch ex As Exception
-            If tmpBln Then
+            If blnNewTrans Then
                 parTrans.Rollback()
                 ' The transaction this call began is rolled back before the exception is rethrown.
                 Throw ex
             End If
             Throw ex
         Finally
-            If tmpBln Then
+            If blnNewTrans Then
                 parCm.Dispose()
                 If blnNewCn Then
                     parCn.Close()
@@ -1166,9 +1166,9 @@ Public Class DBODBCTool
     End Function
 
     Public Shared Function DeleteData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As OdbcCommand = Nothing, Optional ByRef parCn As OdbcConnection = Nothing, Optional ByRef parTrans As OdbcTransaction = Nothing) As String
-        Dim tmpBln As Boolean
+        Dim blnNewTrans As Boolean
         Dim blnNewCn As Boolean = parCn Is Nothing
-        tmpBln = CheckConnection(parCn, parTrans, parCm)
+        blnNewTrans = CheckConnection(parCn, parTrans, parCm)
 
         Dim strAllFieldSetList As String
         Dim strAllFieldWhereSetList As String
@@ -1209,19 +1209,19 @@ Public Class DBODBCTool
 
             GetDBVal(parCm)
 
-            If tmpBln Then
+            If blnNewTrans Then
                 parTrans.Commit()
             End If
 
             Return "Y"
         Catch ex As Exception
-            If tmpBln Then
+            If blnNewTrans Then
                 parTrans.Rollback()
                 Throw ex
             End If
             Throw ex
         Finally
-            If tmpBln Then
+            If blnNewTrans Then
                 parCm.Dispose()
                 If blnNewCn Then
                     parCn.Close()
