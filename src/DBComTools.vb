@@ -845,7 +845,7 @@ Public Class DBComTools
         ' rollback and cleanup below, so a command or transaction supplied by the caller is never
         ' committed or closed here, and a connection supplied by the caller stays open.
         Dim blnNewCn As Boolean = parCn Is Nothing
-        Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
+        Dim vIsNewTrans As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
         Dim vColumnValue As String = ""
@@ -901,12 +901,12 @@ Public Class DBComTools
             GetDBVal(parCm)
             ' Commit only a transaction this call began. A transaction from the caller stays open
             ' for the caller to finish.
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parTrans.Commit()
             End If
             Return "Y"
         Catch ex As Exception
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parTrans.Rollback()
                 Throw ex
             Else
@@ -914,7 +914,7 @@ Public Class DBComTools
             End If
         Finally
             ' This runs on success and on failure, but only for objects created by this call.
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parCm.Dispose()
                 If blnNewCn Then
                     parCn.Close()
@@ -936,7 +936,7 @@ Public Class DBComTools
     Public Shared Function InsertData(ByVal parTableName As String, ByVal parObjParams As DBBaseTool.ParameterCollection, Optional ByRef parCm As DbCommand = Nothing, Optional ByRef parCn As DbConnection = Nothing, Optional ByRef parTrans As DbTransaction = Nothing) As String
 
         Dim blnNewCn As Boolean = parCn Is Nothing
-        Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
+        Dim vIsNewTrans As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
         Dim vColumnValue As String = ""
@@ -971,19 +971,19 @@ Public Class DBComTools
         Try
             GetDBVal(parCm)
 
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parTrans.Commit()
             End If
             Return "Y"
         Catch ex As Exception
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parTrans.Rollback()
                 Throw ex
             Else
                 Throw ex
             End If
         Finally
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parCm.Dispose()
                 If blnNewCn Then
                     parCn.Close()
@@ -998,7 +998,7 @@ Public Class DBComTools
 
 
         Dim blnNewCn As Boolean = parCn Is Nothing
-        Dim vIsNewCn As Boolean = CheckConnection(parCm, parTrans, parCn)
+        Dim vIsNewTrans As Boolean = CheckConnection(parCm, parTrans, parCn)
 
         Dim vColumnInfo As String = ""
         Dim vWhereInfo As String = ""
@@ -1038,19 +1038,19 @@ Public Class DBComTools
             End With
 
             GetDBVal(parCm)
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parTrans.Commit()
             End If
             Return "Y"
         Catch ex As Exception
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parTrans.Rollback()
                 Throw ex
             Else
                 Throw ex
             End If
         Finally
-            If vIsNewCn Then
+            If vIsNewTrans Then
                 parCm.Dispose()
                 If blnNewCn Then
                     parCn.Close()
