@@ -202,23 +202,23 @@ Public Class DBExcelTool
         End If
         If parCn.State <> ConnectionState.Open Then parCn.Open()
 
-        Dim GetDBValCm As New OleDb.OleDbCommand(parSQLTxt, parCn, parTrans)
+        Dim GetDBExecCm As New OleDb.OleDbCommand(parSQLTxt, parCn, parTrans)
 
         If Not Params Is Nothing Then
             For Each MyParam As IDataParameter In Params
-                GetDBValCm.Parameters.Add(MyParam)
+                GetDBExecCm.Parameters.Add(MyParam)
             Next
         End If
 
-        Call DBBaseTool.WriteToFile(GetDBValCm.CommandText, GetDBValCm)
+        Call DBBaseTool.WriteToFile(GetDBExecCm.CommandText, GetDBExecCm)
         ' Gives the number of rows changed by INSERT, UPDATE or DELETE, and -1 for other
         ' statements.
         Try
-            GetDBExec = GetDBValCm.ExecuteNonQuery
+            GetDBExec = GetDBExecCm.ExecuteNonQuery
         Finally
             If myCnOpenFlag Then
                 Call CloseCn(parCn)
-                GetDBValCm.Dispose()
+                GetDBExecCm.Dispose()
             End If
         End Try
     End Function
