@@ -1004,21 +1004,21 @@ Public Class DBSQLTool
 
         ' Always builds a new SqlCommand. The connection and transaction are attached as given,
         ' and nothing is opened here.
-        Dim selectCommand1 As New SqlCommand()
-        selectCommand1.CommandType = parCommandType
-        selectCommand1.Transaction = parSqlTrans
-        selectCommand1.Connection = parSqlCn
-        selectCommand1.CommandTimeout = DBBaseTool.GetCommandTimeOut()
+        Dim SqlCm As New SqlCommand()
+        SqlCm.CommandType = parCommandType
+        SqlCm.Transaction = parSqlTrans
+        SqlCm.Connection = parSqlCn
+        SqlCm.CommandTimeout = DBBaseTool.GetCommandTimeOut()
 
-        If (DBBaseTool.GetXACTABORT() AndAlso selectCommand1.CommandType = CommandType.Text) Then
+        If (DBBaseTool.GetXACTABORT() AndAlso SqlCm.CommandType = CommandType.Text) Then
             ' Only this overload adds a trailing line break. For example, "select 1" becomes " SET
             ' XACT_ABORT ON ;" CRLF "select 1" CRLF.
-            selectCommand1.CommandText = strXactAbortTxt & parSqlTxt & vbCrLf
+            SqlCm.CommandText = strXactAbortTxt & parSqlTxt & vbCrLf
         Else
-            selectCommand1.CommandText = parSqlTxt
+            SqlCm.CommandText = parSqlTxt
         End If
 
-        Return selectCommand1
+        Return SqlCm
     End Function
 
     ''' <summary>
@@ -1047,29 +1047,29 @@ Public Class DBSQLTool
     ''' <remarks></remarks>
     Public Shared Function CreateSqlCommand(ByVal parSqlTxt As String, ByVal parCommandType As System.Data.CommandType, ByVal parameters() As System.Data.IDataParameter, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlTransaction = Nothing) As SqlCommand
 
-        Dim selectCommand1 As New SqlCommand()
+        Dim SqlCm As New SqlCommand()
 
         If (Not (parameters Is Nothing)) Then
             For Each p As System.Data.IDataParameter In parameters
                 ' SqlParameterCollection.Add throws ArgumentException when a parameter already
                 ' belongs to another command's collection. The same parameter objects cannot go to
                 ' two commands without first being removed from the first.
-                selectCommand1.Parameters.Add(p)
+                SqlCm.Parameters.Add(p)
             Next
         End If
 
-        selectCommand1.CommandType = parCommandType
-        selectCommand1.Transaction = parSqlTrans
-        selectCommand1.Connection = parSqlCn
-        selectCommand1.CommandTimeout = DBBaseTool.GetCommandTimeOut()
+        SqlCm.CommandType = parCommandType
+        SqlCm.Transaction = parSqlTrans
+        SqlCm.Connection = parSqlCn
+        SqlCm.CommandTimeout = DBBaseTool.GetCommandTimeOut()
 
-        If (DBBaseTool.GetXACTABORT() AndAlso selectCommand1.CommandType = CommandType.Text) Then
-            selectCommand1.CommandText = strXactAbortTxt & parSqlTxt
+        If (DBBaseTool.GetXACTABORT() AndAlso SqlCm.CommandType = CommandType.Text) Then
+            SqlCm.CommandText = strXactAbortTxt & parSqlTxt
         Else
-            selectCommand1.CommandText = parSqlTxt
+            SqlCm.CommandText = parSqlTxt
         End If
 
-        Return selectCommand1
+        Return SqlCm
     End Function
 
     ''' <summary>
@@ -1098,28 +1098,28 @@ Public Class DBSQLTool
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function CreateSqlCommand(ByVal parSqlTxt As String, ByVal parCommandType As System.Data.CommandType, ByVal parParams As DBBaseTool.ParameterCollection, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlTransaction = Nothing) As SqlCommand
-        Dim selectCommand1 As New SqlCommand()
+        Dim SqlCm As New SqlCommand()
 
         If (Not (parParams Is Nothing)) Then
             For Each p As IDataParameter In parParams
                 ' Same rule as above: each parameter can belong to one command at a time, and the
                 ' collection must hold SqlParameter objects.
-                selectCommand1.Parameters.Add(p)
+                SqlCm.Parameters.Add(p)
             Next
         End If
 
-        selectCommand1.CommandType = parCommandType
-        selectCommand1.Transaction = parSqlTrans
-        selectCommand1.Connection = parSqlCn
-        selectCommand1.CommandTimeout = DBBaseTool.GetCommandTimeOut()
+        SqlCm.CommandType = parCommandType
+        SqlCm.Transaction = parSqlTrans
+        SqlCm.Connection = parSqlCn
+        SqlCm.CommandTimeout = DBBaseTool.GetCommandTimeOut()
 
-        If (DBBaseTool.GetXACTABORT() AndAlso selectCommand1.CommandType = CommandType.Text) Then
-            selectCommand1.CommandText = strXactAbortTxt & parSqlTxt
+        If (DBBaseTool.GetXACTABORT() AndAlso SqlCm.CommandType = CommandType.Text) Then
+            SqlCm.CommandText = strXactAbortTxt & parSqlTxt
         Else
-            selectCommand1.CommandText = parSqlTxt
+            SqlCm.CommandText = parSqlTxt
         End If
 
-        Return selectCommand1
+        Return SqlCm
     End Function
 
     ''' <summary>
