@@ -1102,16 +1102,16 @@ Public Class DBSQLiteTool
     ''' <param name="parSQLiteDataType">欄位型態 System.Data.DbType</param>
     ''' <remarks>2008/10/30</remarks>
     Public Shared Function GetSQLiteParamVal(ByVal parObjVal As Object, ByVal parSQLiteDataType As DbType) As Object
-        Dim GetNullValueType As Integer = 0
+        Dim tmpIsNull As Integer = 0
         ' AnsiString values are passed through unchanged, even when empty. For other types,
         ' Nothing, DBNull or a value whose text is "" goes to the null mapping below.
         If parSQLiteDataType <> DbType.AnsiString Then
             If parObjVal Is Nothing OrElse IsDBNull(parObjVal) OrElse parObjVal.ToString() = "" Then
-                GetNullValueType = 1
+                tmpIsNull = 1
             End If
         End If
 
-        If GetNullValueType = 1 Then
+        If tmpIsNull = 1 Then
             Select Case LCase(parSQLiteDataType.ToString)
                 Case LCase("BigInt") : Return SqlTypes.SqlInt64.Null
                 Case LCase("Float") : Return SqlTypes.SqlDecimal.Null
