@@ -686,7 +686,7 @@ Public Class DBOLETool
             .DbType = parParamDataType
             If parParamName.IndexOf("@") <> 0 Then parParamName = "@par" + parParamName
             .ParameterName = parParamName
-            .Value = GetOleParamVal(CObj(CObj(parParamVal)), .DbType)
+            .Value = GetOleParamVal(parParamVal, .DbType)
             .Size = 0
         End With
 
@@ -699,7 +699,7 @@ Public Class DBOLETool
             .OleDbType = GetOleDbParamDataType(parParamDataType)
             If parParamName.IndexOf("@") <> 0 Then parParamName = "@par" + parParamName
             .ParameterName = parParamName
-            .Value = GetOleParamVal(CObj(CObj(parParamVal)), .DbType)
+            .Value = GetOleParamVal(parParamVal, .DbType)
             .Size = 0
         End With
 
