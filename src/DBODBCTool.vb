@@ -882,24 +882,18 @@ Public Class DBODBCTool
                 If parCn.State = ConnectionState.Closed OrElse parCn.State = ConnectionState.Broken Then
                     parCn.Open()
                 End If
-                Dim tmpCm As OdbcCommand
                 parCm = parCn.CreateCommand
-                tmpCm = parCm
 
                 parTrans = parCn.BeginTransaction
-                tmpCm.CommandType = CommandType.Text
-                tmpCm.Connection = parCn
-                tmpCm.Transaction = parTrans
-                tmpCm = Nothing
+                parCm.CommandType = CommandType.Text
+                parCm.Connection = parCn
+                parCm.Transaction = parTrans
                 CheckConnection = True
             Else
-                Dim tmpCm As OdbcCommand
                 parCm = parTrans.Connection.CreateCommand
-                tmpCm = parCm
-                tmpCm.CommandType = CommandType.Text
-                tmpCm.Connection = parTrans.Connection
-                tmpCm.Transaction = parTrans
-                tmpCm = Nothing
+                parCm.CommandType = CommandType.Text
+                parCm.Connection = parTrans.Connection
+                parCm.Transaction = parTrans
             End If
         Else
 
