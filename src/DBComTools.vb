@@ -97,17 +97,6 @@ Public Class DBComTools
             End Try
         End If
 
-
-        If (vDBCnStr = Nothing) Then
-            Try
-
-                vDBCnStr = ConfigurationManager.AppSettings("SqlDBConnStr.ConnectionString")
-
-            Catch ex As Exception
-
-            End Try
-        End If
-
         Try
             If (vDBCnStr = Nothing) Then
                 vDBCnStr = ConfigurationManager.AppSettings("DBCnStr")
