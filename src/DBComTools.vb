@@ -556,8 +556,7 @@ Public Class DBComTools
             .Transaction = parTrans
         End With
         If Params IsNot Nothing Then
-            Dim vObjParam As DbParameter = GetDBParameter(parCn)
-            For Each vObjParam In Params
+            For Each vObjParam As DbParameter In Params
                 vObjCm.Parameters.Add(vObjParam)
             Next
         End If
@@ -1085,22 +1084,6 @@ Public Class DBComTools
             Return New OracleCommand
         ElseIf TypeOf parCn Is MySqlConnection Then
             Return New MySqlCommand
-        Else
-            Throw New Exception("無法取得DbDataAdapter類型")
-        End If
-
-    End Function
-
-    Private Shared Function GetDBParameter(ByRef parCn As DbConnection) As DbParameter
-
-        If TypeOf parCn Is SqlConnection Then
-            Return New SqlParameter
-        ElseIf TypeOf parCn Is OleDb.OleDbConnection Then
-            Return New OleDb.OleDbParameter
-        ElseIf TypeOf parCn Is OracleConnection Then
-            Return New OracleParameter
-        ElseIf TypeOf parCn Is MySqlConnection Then
-            Return New MySqlParameter
         Else
             Throw New Exception("無法取得DbDataAdapter類型")
         End If
