@@ -303,8 +303,6 @@ Public Class DBAccessTool
                 parOleCm.Transaction = parTrans
                 CheckConnection = True
             Else
-                parOleCm = New OleDbCommand
-                parOleCm.Connection = parTrans.Connection
                 parOleCm = parTrans.Connection.CreateCommand
                 parOleCm.Transaction = parTrans
             End If
@@ -334,8 +332,6 @@ Public Class DBAccessTool
                 parOleCm.Transaction = parTrans
                 CheckConnection = True
             Else
-                parOleCm = New OleDbCommand
-                parOleCm.Connection = parTrans.Connection
                 parOleCm = parTrans.Connection.CreateCommand
                 parOleCm.Transaction = parTrans
             End If
@@ -379,8 +375,6 @@ Public Class DBAccessTool
                 parOleCm.Transaction = parTrans
                 CheckConnection = True
             Else
-                parOleCm = New OleDbCommand
-                parOleCm.Connection = parTrans.Connection
                 parOleCm = parTrans.Connection.CreateCommand
                 parOleCm.Transaction = parTrans
             End If

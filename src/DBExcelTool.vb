@@ -335,9 +335,6 @@ Public Class DBExcelTool
 
                 CheckConnection = True
             Else
-                parOleCm = New OleDb.OleDbCommand
-                parOleCm.Connection = parOleTrans.Connection
-
                 parOleCm = parOleTrans.Connection.CreateCommand
                 parOleCm.Transaction = parOleTrans
             End If
@@ -365,9 +362,6 @@ Public Class DBExcelTool
 
                 CheckConnection = True
             Else
-                parOleCm = New OleDb.OleDbCommand
-                parOleCm.Connection = parOleTrans.Connection
-
                 parOleCm = parOleTrans.Connection.CreateCommand
                 parOleCm.Transaction = parOleTrans
             End If
@@ -406,9 +400,6 @@ Public Class DBExcelTool
 
                 CheckConnection = True
             Else
-                parOleCm = New OleDb.OleDbCommand
-                parOleCm.Connection = parOleTrans.Connection
-
                 parOleCm = parOleTrans.Connection.CreateCommand
                 parOleCm.Transaction = parOleTrans
             End If

@@ -413,8 +413,6 @@ Public Class DBOLETool
                 parOleCm.Transaction = parOleTrans
                 mustClose = True
             Else
-                parOleCm = New OleDb.OleDbCommand
-                parOleCm.Connection = parOleTrans.Connection
                 parOleCm = parOleTrans.Connection.CreateCommand
                 parOleCm.Transaction = parOleTrans
             End If
@@ -445,8 +443,6 @@ Public Class DBOLETool
                 parOleCm.Transaction = parOleTrans
                 mustClose = True
             Else
-                parOleCm = New OleDb.OleDbCommand
-                parOleCm.Connection = parOleTrans.Connection
                 parOleCm = parOleTrans.Connection.CreateCommand
                 parOleCm.Transaction = parOleTrans
             End If
@@ -488,8 +484,6 @@ Public Class DBOLETool
                 parOleCm.Transaction = parOleTrans
                 mustClose = True
             Else
-                parOleCm = New OleDb.OleDbCommand
-                parOleCm.Connection = parOleTrans.Connection
                 parOleCm = parOleTrans.Connection.CreateCommand
                 parOleCm.Transaction = parOleTrans
             End If
